@@ -142,6 +142,7 @@ Public Class PolyPrint
         Dim dpv1 As ParameterDiscreteValue
 
         For Each DrLink As DataRow In DtLink.Rows
+            PF = Nothing
             Do
                 i += 1
                 Try
@@ -192,7 +193,7 @@ Public Class PolyPrint
                                         dpv1.Value = Ftv.ToString
                                     End Try
                                 Else
-                                    If GlobalFunctions.IsNull(Ftv, "") = "" Then
+                                    If GlobalFunctions.IsNull(Ftv, "").ToString = "" Then
                                         If PF.ValueType.ToString = "DateField" Then Ftv = "01/01/1900"
                                         If PF.ValueType.ToString = "BooleanField" Then Ftv = False
                                     Else

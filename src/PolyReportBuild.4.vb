@@ -75,7 +75,7 @@ Partial Public Class PolyReportBuild
             ' real height is set after measuring.
             If Not Autoheight Then r.Height = 1000000000 - _y
 
-            Value = ReplaceAccodanceReport21(Elt, Value, PR, PR.DrPrint, True)
+            Value = ReplaceAccodanceReport21(Elt, Value, PR, PR.DrPrint, True, False)
 
             If EmptyAccodances And Elt.GetAttribute("emptyaccodances").ToLower = "true" Then Value = ""
 

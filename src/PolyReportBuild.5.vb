@@ -89,7 +89,7 @@ Partial Public Class PolyReportBuild
 
     End Function
 
-    Public Function GetFont(FontFamily As String, FontSize As Decimal, Bold As Boolean, Italic As Boolean, Underline As Boolean, Value As Object, SzMagicFont As SizeF) As Object
+    Public Function GetFont(FontFamily As String, FontSize As Decimal, Bold As Boolean, Italic As Boolean, Underline As Boolean, Optional Value As Object = Nothing, Optional SzMagicFont As SizeF = Nothing) As Object
         Try
             Dim Style As FontStyle
             ' These branches cover all eight combinations of the three flags.

@@ -10,6 +10,16 @@ Partial Public Class PolyReportBuild
     Inherits UserControl
 
 #Region "Properties & Members"
+    Public Property Id As String
+
+    ''' <summary>
+    ''' Le document du rapport principal
+    ''' </summary>
+    Public ReadOnly Property Doc As XmlDocument
+        Get
+            Return PolyReports(0).Doc
+        End Get
+    End Property
 
 #End Region
 
@@ -285,7 +295,7 @@ Partial Public Class PolyReportBuild
                     If Index > 0 Then Dt.Rows(i)("VALUE") = Value.Substring(0, Index - 1) & TotalPageCount.ToString() & Value.Substring(Index + 17)
                 Else
                     Index = Value.IndexOf("{totalpagecount}", StringComparison.CurrentCultureIgnoreCase)
-                    If Index > 0 Then Dt.Rows(i)("VALUE") = Value.Substring(0, Index - 1) & TotalPageCount.ToString() & Value.Substring(Index + 16)
+                    If Index >= 0 Then Dt.Rows(i)("VALUE") = Value.Substring(0, Index) & TotalPageCount.ToString() & Value.Substring(Index + 16)
                 End If
             End If
         Next i
@@ -472,6 +482,135 @@ Partial Public Class PolyReportBuild
             g.Transform = x
         End If
     End Sub
+
+    ''' <summary>
+    ''' Dessine les éléments de la page courante
+    ''' </summary>
+    Private Sub PaintAllObjects(g As Graphics)
+        For Each Dr As DataRow In Dt.Select("PAGE = " & CurrentPage.ToString, "PLAN DESC, Y, X")
+            Dim Elt As XmlElement = Dr("ELT")
+            ' Objects are placed relative to the printable area of the page.
+            Dim r As New RectangleF(Dr("X") + Hardx, Dr("Y") + Hardy, Dr("W"), Dr("H"))
+            Dim Rot As Decimal = GetAttribute(Elt, "rotation", True)
+            If Elt.Name <> "line" And Dr("H") <= 0 And Dr("W") <= 0 Then Continue For
+            Select Case Elt.Name
+                Case "group", "header", "detail", "footer", "pageheader", "pagefooter", "headers", "details", "footers"
+                    g.FillRectangle(New SolidBrush(GetColor(Elt.GetAttribute("backcolor"), Color.White)), r)
+                Case "cell"
+                    DrawForme(Elt, g, r, Dr("BACKCOLOR"), Rot)
+                    Dim rv As Object = Dr("VALUE")
+                    If Not IsDBNull(rv) AndAlso rv IsNot Nothing Then
+                        If Elt.GetAttribute("qrcode") = "true" Then rv = GetQrCode(rv.ToString, Dr("W"), Dr("H"))
+                        If TypeOf rv Is Image Then
+                            RotationGraphic(g, Rot, r)
+                            g.DrawImage(rv, r)
+                            g.ResetTransform()
+                        ElseIf rv Is Nothing Then
+                        ElseIf rv.StartsWith(RTFStart) Then
+                            RTBP.BackColor = If(CType(Dr("BACKCOLOR"), Color) = Color.Transparent, Color.White, Dr("BACKCOLOR"))
+                            RTBP.PrintRTF21(rv, g, r, False)
+                        Else
+                            SetCellAlignment(Elt, _STFormatCell)
+                            RotationGraphic(g, Rot, r)
+                            g.DrawString(rv, Dr("FONT"), New SolidBrush(Dr("FORECOLOR")), r, _STFormatCell)
+                            g.ResetTransform()
+                        End If
+                    End If
+                    PaintBorder(Dr, g, Rot)
+                Case "image", "chart"
+                    If TypeOf Dr("VALUE") Is Image Then
+                        RotationGraphic(g, Rot, r)
+                        g.DrawImage(Dr("VALUE"), r)
+                        g.ResetTransform()
+                    End If
+                    PaintBorder(Dr, g, Rot)
+                Case "line"
+                    PaintOneBorder(GetAttribute(Elt, "border-left", False), g, r.Left - Hardx, r.Top - Hardy, r.Right - Hardx, r.Bottom - Hardy, Nothing, Rot)
+                Case "rectangle", "subreport"
+                    If Elt.Name = "rectangle" Then g.FillRectangle(New SolidBrush(GetColor(GetAttribute(Elt, "backcolor", False), Color.Transparent)), r)
+                    PaintBorder(Dr, g, Rot)
+            End Select
+        Next
+    End Sub
+
+    Private Sub PaintBorder(Dr As DataRow, g As Graphics, Rotation As Decimal)
+        Dim R As New RectangleF(Dr("X"), Dr("Y"), Dr("W"), Dr("H"))
+        Dim Elt As XmlElement = Dr("ELT")
+        Select Case GetAttribute(Elt, "forme", False)
+            Case ""
+                PaintOneBorder(GetAttribute(Elt, "border-left", False), g, R.Left, R.Top, R.Left, R.Bottom, R, Rotation)
+                PaintOneBorder(GetAttribute(Elt, "border-top", False), g, R.Left, R.Top, R.Right, R.Top, R, Rotation)
+                PaintOneBorder(GetAttribute(Elt, "border-right", False), g, R.Right, R.Top, R.Right, R.Bottom, R, Rotation)
+                PaintOneBorder(GetAttribute(Elt, "border-bottom", False), g, R.Left, R.Bottom, R.Right, R.Bottom, R, Rotation)
+            Case "ellipse"
+                ' Border format: "style;width;color", e.g. "solid;1;Black".
+                Dim S() As String = GetAttribute(Elt, "border-left", False).Split(";")
+                If S.Length = 3 AndAlso S(0).ToLower <> "none" Then
+                    R.Offset(Hardx, Hardy)
+                    RotationGraphic(g, Rotation, R)
+                    g.DrawEllipse(New Pen(GetColor(S(2), Color.Black), S(1)) With {.DashStyle = GetDashStyle(S(0))}, R)
+                    g.ResetTransform()
+                End If
+        End Select
+    End Sub
+
+    Private Sub PaintOneBorder(Prop As String, g As Graphics, x As Decimal, y As Decimal, x1 As Decimal, y1 As Decimal, r As RectangleF, Angle As Decimal)
+        Dim S() As String = Prop.Split(";")
+        If S.Length <> 3 OrElse S(0).ToLower = "none" Then Exit Sub
+        Dim Pt1 As PointF = GetxyFromRotation(r, x, y, Angle)
+        Dim Pt2 As PointF = GetxyFromRotation(r, x1, y1, Angle)
+        g.DrawLine(New Pen(GetColor(S(2), Color.Black), S(1)) With {.DashStyle = GetDashStyle(S(0))}, Pt1.X + Hardx, Pt1.Y + Hardy, Pt2.X + Hardx, Pt2.Y + Hardy)
+    End Sub
+
+    Private Function GetDashStyle(S As String) As Drawing2D.DashStyle
+        Select Case S.ToLower
+            Case "dash" : Return Drawing2D.DashStyle.Dash
+            Case "dashdot" : Return Drawing2D.DashStyle.DashDot
+            Case "dashdotdot" : Return Drawing2D.DashStyle.DashDotDot
+            Case "dot" : Return Drawing2D.DashStyle.Dot
+        End Select
+        Return Drawing2D.DashStyle.Solid
+    End Function
+
+    Private Sub DrawForme(Elt As XmlElement, g As Graphics, r As RectangleF, c As Color, Rotation As Decimal)
+        RotationGraphic(g, Rotation, r)
+        Select Case GetAttribute(Elt, "forme", False)
+            Case "" : g.FillRectangle(New SolidBrush(c), r)
+            Case "ellipse" : g.FillEllipse(New SolidBrush(c), r)
+        End Select
+        g.ResetTransform()
+    End Sub
+
+    ''' <summary>
+    ''' Image d'un graphique : l'élément tient la définition du graphique et celle de ses séries, séparées par ¥
+    ''' </summary>
+    Private Function GetChart(Pr As PolyReport, Elt As XmlElement, w As Short, h As Short) As Image
+        Try
+            Dim S As String() = Elt.InnerXml.Split("¥")
+            If S.Length < 2 Then Return Nothing
+            Dim DtGraph As DataTable = GetPolyReportPropertyCell()
+            Dim DtSeries As DataTable = GetGraphSeries()
+            LoadDatatableWithStringValue(DtGraph, S(0), "¦", "¶")
+            LoadDatatableWithStringValue(DtSeries, S(1), "¦", "¶")
+            ' Without SQL of its own, the chart shows the report rows of the current group.
+            Dim Data As DataTable = Nothing
+            If IsNull(DtGraph.Rows(0)("SQL"), "") = "" Then
+                Dim GroupField As String = GetGroupByXmlElement(Elt)
+                Data = Pr.Datas.Clone
+                For Each D As DataRow In If(GroupField = "", Pr.Datas.Select(), Pr.Datas.Select("[" & GroupField & "] = '" & IsNull(Pr.DrPrint(GroupField), "").ToString.Replace("'", "''") & "'"))
+                    Data.ImportRow(D)
+                Next
+            End If
+            Dim Pg As New PolyGraph With {.Pold = Pold, .Size = New Size(w, h)}
+            Pg.LoadData(DtGraph, DtSeries, False, Data)
+            Dim Ms As New MemoryStream
+            Pg.Ch.SaveImage(Ms, DataVisualization.Charting.ChartImageFormat.Png)
+            Return New Bitmap(Ms)
+        Catch ex As Exception
+            WriteErrorInEventLog(Pold, "Graphique:" & ex.Message)
+        End Try
+        Return Nothing
+    End Function
 
     Private Function GetPointOrder(x1 As Integer, X2 As Integer, y1 As Integer, y2 As Integer) As Decimal()
         ' Returns {minX, maxX, minY, maxY}. For example, (30, 10, 5, 20) gives {10, 30, 5, 20}.

@@ -466,3 +466,15 @@ Public Class PolyRtbPrint
     End Function
 
 End Class
+
+Public Enum PageBreakType
+    Before
+    After
+End Enum
+
+Public Delegate Sub ObjectSelectionEventHandler(Elt As XmlElement)
+Public Delegate Sub DoSaveEventEventHandler()
+Public Delegate Sub OpenSubReportEventHandler(Id As String)
+
+Public Class PolyReportScreen
+End Class

@@ -1156,7 +1156,7 @@ ListeImp:
         For Each Pr As PolyReport In PolyReports
             If Pr.EltSr Is Elt Then Return Pr
         Next
-        PolyReports.Add(New PolyReport(_Pold, Id, Elt))
+        PolyReports.Add(New PolyReport(Id, Elt, _Pold, _Ft.Size))
         Return PolyReports(PolyReports.Count - 1)
     End Function
 
@@ -1490,7 +1490,7 @@ ListeImp:
         Next
 
         If IIfSql Then
-            V = CompileFunction(_Pold, Value, False)
+            V = CompileFunction(_Pold, Value)
             If V IsNot Nothing Then
                 Value = V
             End If
