@@ -383,7 +383,7 @@ Partial Public Class PolyReportBuild
                     End If
                     ' The path must contain a backslash, and the folder is created when missing.
                     If Not Directory.Exists(Filename.Substring(0, Filename.LastIndexOf("\"))) Then Directory.CreateDirectory(Filename.Substring(0, Filename.LastIndexOf("\")))
-                    PDoc.PrinterSettings.PrintFileName = Filename
+                    PDoc.PrinterSettings.PrintFileName = Filename.Replace("\", IO.Path.DirectorySeparatorChar)
                     PDoc.PrinterSettings.PrintToFile = True
                     PDoc.PrinterSettings.PrinterName = "Microsoft Print to PDF"
                     PDoc.Print()

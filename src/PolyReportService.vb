@@ -1553,7 +1553,7 @@ ListeImp:
             If Not Directory.Exists(Filename.Substring(0, Filename.LastIndexOf("\"))) Then
                 Directory.CreateDirectory(Filename.Substring(0, Filename.LastIndexOf("\")))
             End If
-            PDoc.PrinterSettings.PrintFileName = Filename
+            PDoc.PrinterSettings.PrintFileName = Filename.Replace("\", IO.Path.DirectorySeparatorChar)
             PDoc.PrinterSettings.PrintToFile = True
             Try
                 PDoc.Print()
