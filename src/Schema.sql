@@ -1,0 +1,87 @@
+-- MiriNix database schema (T-SQL): the tables, views, procedure and function the code reads or writes.
+
+-- Parameters read by PolyData.GetParameter (API:HttpListen, Serveur SMTP..., QRCodeLink, Répertoire Etats...).
+CREATE TABLE SYS_PARAMETRE (
+    SYS_PARAMETRE NVARCHAR(255) NOT NULL PRIMARY KEY,
+    VALEUR NVARCHAR(MAX) NULL
+)
+GO
+
+-- Per-user settings of PolyData.GetConfig / SetConfig (ProgAction_<ID>: next run of a scheduled action).
+CREATE TABLE POLYCONFIG3 (
+    PARAMETRE NVARCHAR(255) NOT NULL,
+    VALEUR NVARCHAR(MAX) NULL,
+    UTILISATEUR NVARCHAR(128) NOT NULL DEFAULT USER_NAME()
+)
+GO
+
+-- Menus and action lists as XML; the row 'Programmation' holds the schedule.
+CREATE TABLE POLYMENU3 (
+    ID NVARCHAR(255) NOT NULL PRIMARY KEY,
+    XML XML NULL
+)
+GO
+
+-- Message queue; rows for UTILISATEUR 'MiriNix' are handled then deleted.
+CREATE TABLE MESSAGE (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    UTILISATEUR NVARCHAR(128) NULL,
+    MESSAGE NVARCHAR(MAX) NULL
+)
+GO
+
+-- Error journal written by WriteErrorInEventLog.
+CREATE TABLE SYS_JOURNAL_EVT (
+    NOM_CHAMP NVARCHAR(255) NULL,
+    ANCIENNE_VALEUR NVARCHAR(MAX) NULL
+)
+GO
+
+-- Images exported to files by Actions.Image.
+CREATE TABLE IMAGE (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    IMAGE VARBINARY(MAX) NULL,
+    NOM_FICHIER NVARCHAR(500) NULL,
+    DOCUMENT_LIE NVARCHAR(500) NULL
+)
+GO
+
+CREATE VIEW Image_Traitement_Table_Image AS
+SELECT ID, IMAGE, NOM_FICHIER FROM IMAGE WHERE IMAGE IS NOT NULL AND ISNULL(NOM_FICHIER, '') <> ''
+GO
+
+-- PolyReport layouts (XML text); XML_SAVE keeps the previous layout on Save.
+CREATE TABLE POLYREPORT (
+    ID NVARCHAR(255) NOT NULL PRIMARY KEY,
+    XML NVARCHAR(MAX) NULL,
+    XML_SAVE NVARCHAR(MAX) NULL
+)
+GO
+
+-- Answers of the HTTP API (EXEC API '<path>').
+CREATE TABLE API_REPONSE (
+    CHEMIN NVARCHAR(500) NOT NULL PRIMARY KEY,
+    REPONSE NVARCHAR(MAX) NULL
+)
+GO
+
+CREATE PROCEDURE API @PATH NVARCHAR(500)
+AS
+SELECT REPONSE FROM API_REPONSE WHERE CHEMIN = @PATH
+GO
+
+-- Translations used by reports (SELECT dbo.TRAD(text, langue)): the translation, else the text.
+CREATE TABLE TRADUCTION (
+    TEXTE NVARCHAR(255) NOT NULL,
+    LANGUE NVARCHAR(50) NOT NULL,
+    TRADUCTION NVARCHAR(MAX) NULL
+)
+GO
+
+CREATE FUNCTION dbo.TRAD (@TEXTE NVARCHAR(255), @LANGUE NVARCHAR(50))
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+    RETURN ISNULL((SELECT TRADUCTION FROM TRADUCTION WHERE TEXTE = @TEXTE AND LANGUE = @LANGUE), @TEXTE)
+END
+GO
