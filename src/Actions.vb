@@ -33,8 +33,7 @@ Public Class Actions
                     For Each Dr As DataRow In Dt.Rows
                         If Not IsDBNull(Dr("ACTION")) Then
                             If Not IsNull(Dr("INACTIF"), False) Then
-                                Dim Act As Actions.ExecuteAction
-                                ' Act is reassigned only when CONDITION has a value.
+                                Dim Act As Actions.ExecuteAction = Actions.ExecuteAction.Execute
                                 If Not IsDBNull(Dr("CONDITION")) Then Act = GetExecuteAction(Dr("CONDITION"))
                                 If Act = Actions.ExecuteAction.Execute Then
                                     Select Case Dr("ACTION").ToLower
@@ -513,7 +512,7 @@ Public Class Actions
                             Case ".tif"
                                 Imgf = Imaging.ImageFormat.Tiff
                         End Select
-                        Imger.Save(Ntxt & Textext, Imgf)
+                        Imger.Save((Ntxt & Textext).Replace("\", IO.Path.DirectorySeparatorChar), Imgf)
                         ' The stored image is cleared only after the file is found on disk.
                         If File.Exists(Ntxt & Textext) Then
                             _Pold.ExecuteQuery("UPDATE IMAGE SET IMAGE = NULL, DOCUMENT_LIE = '" & Ntxt.Replace("'", "''") & "' WHERE ID = '" & DrImage("ID").ToString.Replace("'", "''") & "'")
