@@ -155,6 +155,7 @@ Public Class ServiceTests
             {"requête", "", "", QueryParams("TYPE", "Fichier texte", "SQL", Sql, "FILENAME", Csv, "FILE_HEADER", "true", "FILE_SEPARATOR", "vbtab", "FILE_ENCODING", "utf8", "MAIL_AD", "to@example.org", "MAIL_SUBJECT", "Fichier CSV")},
             {"requête", "", "", QueryParams("TYPE", "Fichier texte", "SQL", "SELECT 'sans nom' AS X")},
             {"requête", "", "", QueryParams("TYPE", "Fichier xml", "SQL", Sql, "FILENAME", Xml, "FILE_ROOTXML", "clients", "FILE_CHILDXML", "client", "FILE_WITHSCHEMA", "true")},
+            {"requête", "", "", QueryParams("TYPE", "Envoyer par mail", "SQL", Sql, "FILENAME", H.ReportDir & "\export\joint.csv", "MAIL_AD", "SELECT 'to3@example.org'", "MAIL_SUBJECT", "Fichier joint")},
             {"requête", "", "", QueryParams("TYPE", "Envoyer par mail", "SQL", "SELECT A, CC, CCI, S, B FROM (" & Sql & ") Q", "MAIL_DISPATCH", "true")},
             {"requête", "", "", QueryParams("TYPE", "Envoyer par mail", "SQL", "SELECT 1 AS A", "MAIL_DISPATCH", "true")})))
         Assert.True(Hosts.WaitFor(Function() H.Journal().Contains("5 Colonnes")))
@@ -166,6 +167,7 @@ Public Class ServiceTests
         Assert.Equal({"Bonjour", "Salut"}, Doc.Descendants("client").Select(Function(c) c.Element("TEXTE").Value).ToArray)
         Dim Mails = H.Mails().Skip(Before).ToList
         Assert.Contains(Mails, Function(m) m.Contains("Subject: Fichier CSV") And m.Contains("liste.csv"))
+        Assert.Contains(Mails, Function(m) m.Contains("Subject: Fichier joint") And m.Contains("To: to3@example.org") And m.Contains("joint.csv"))
         Assert.Contains(Mails, Function(m) m.Contains("Subject: Dispatch 1") And m.Contains("To: to@example.org"))
         Assert.Contains(Mails, Function(m) m.Contains("Subject: Dispatch 2") And m.Contains("To: to2@example.org"))
     End Sub
