@@ -34,10 +34,11 @@ Partial Public Class PolyReportBuild
                         End If
                     End If
                     ' Rich-text content is loaded into RTB, fully selected, changed and written
-                    ' back, so the embedded formatting follows the attribute change.
+                    ' back, so the embedded formatting follows the attribute change. Select, not
+                    ' SelectAll: Mono's SelectAll selects nothing while RTB is hidden.
                     If eltcell.InnerXml.StartsWith("{\rtf1") Then
                         RTB.Rtf = eltcell.InnerXml
-                        RTB.SelectAll()
+                        RTB.Select(0, RTB.TextLength)
                         ApplyPropertyRTF(eltcell, Prop, value)
                         eltcell.InnerXml = RTB.Rtf
                     End If
@@ -84,11 +85,12 @@ Partial Public Class PolyReportBuild
             FontUnderline = Elt.GetAttribute("text-decoration").ToString.ToLower = "underline"
         End If
 
-        ' Bold, italic and underline toggle: the value passed in is replaced by the opposite of
-        ' the current state.
-        If Prop = "font-weight" Then Value = Not FontBold
-        If Prop = "font-style" Then Value = Not FontItalic
-        If Prop = "text-decoration" Then Value = Not FontUnderline
+        ' Bold, italic and underline toggle in the text being edited: the value passed in is
+        ' replaced by the opposite of the current state. For a whole cell the attribute, already
+        ' set or removed, gives the new state.
+        If Prop = "font-weight" Then Value = If(RTB.Visible, Not FontBold, FontBold)
+        If Prop = "font-style" Then Value = If(RTB.Visible, Not FontItalic, FontItalic)
+        If Prop = "text-decoration" Then Value = If(RTB.Visible, Not FontUnderline, FontUnderline)
         Select Case Prop
             Case "font-family" : RTB.SelectionFont = GetFont(Value, FontSize, FontBold, FontItalic, FontUnderline)
             ' An empty size resets to the size of _Ft.
@@ -113,10 +115,8 @@ Partial Public Class PolyReportBuild
         If _Undo.Count = 0 Then Exit Sub
         DoSave = True
         Dim X As String = _Undo.Pop
-        ' The state being left is pushed before the restored one, so the restored snapshot ends up
-        ' on top of the redo stack.
+        ' The state being left goes onto the redo stack.
         _Redo.Push(Doc.OuterXml)
-        _Redo.Push(X)
         Doc.LoadXml(X)
         Me.Refresh()
     End Sub
@@ -124,8 +124,8 @@ Partial Public Class PolyReportBuild
         If _Redo.Count = 0 Then Exit Sub
         DoSave = True
         Dim X As String = _Redo.Pop()
+        _Undo.Push(Doc.OuterXml)
         Doc.LoadXml(X)
-        _Undo.Push(X)
         Me.Refresh()
     End Sub
     Public Sub DoSaveMassModification()
