@@ -211,7 +211,7 @@ Public Class Actions
                 Dim DrCData As DataRow = DrCA(0)
                 DrCA = DtLink.Select("ISNULL(DISPATCH,0) = 0 AND VALUE IS NOT NULL")
                 Dim Requete As String = DrCData("VALUE")
-                Dim Dt As DataTable = _Pold.GetDataQuery(Requete, True, False, Nothing)
+                Dim Dt As DataTable = _Pold.GetDataQuery(Requete, False, False, Nothing)
                 If Dt Is Nothing Then WriteErrorInEventLog(_Pold, "Dispatch etat non valide") : Exit Sub
                 For Each DrDispatch As DataRow In Dt.Rows
                     ' The dispatch link row and DrPa are changed in place on every pass, so

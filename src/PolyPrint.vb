@@ -278,6 +278,9 @@ Public Class PolyPrint
             MyTableLogOnInfo.ConnectionInfo = MyConnectionInfo
             Dbtable.ApplyLogOnInfo(MyTableLogOnInfo)
         Next
+        For Each Sr As ReportDocument In Rp.Subreports
+            SetConnection(Sr, UserID, Password)
+        Next
 
     End Sub
 

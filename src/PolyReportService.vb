@@ -212,7 +212,7 @@ Public Class PolyReportService
         End If
 ListeImp:
 
-        If Not PrinterIsExists(_DrParam("IMP")) Then
+        If Not PrinterIsExists(IsNull(_DrParam("IMP"), "")) Then
             _DrParam("IMP") = GetDefaultPrinter()
             _DrParam("PRINTER_SETTINGS") = DBNull.Value
         End If
@@ -2016,7 +2016,7 @@ ListeImp:
 
         Try
 
-            Dim PF As New PolyGraph
+            Dim PF As New PolyGraph With {.Pold = _Pold}
             PF.Size = New Size(w, h)
             Dim p As PolyGraph = PF
 

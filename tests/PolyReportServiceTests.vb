@@ -1,0 +1,70 @@
+''' <summary>
+''' J14: PolyReportService, the service renderer of another version: a report of POLYREPORT laid
+''' out on pages, printed to a file, to a printer, and mailed.
+''' </summary>
+<Collection("Hosts")>
+Public Class PolyReportServiceTests
+    Private ReadOnly H As Hosts
+
+    Public Sub New(H As Hosts)
+        Me.H = H
+    End Sub
+
+    ''' <summary>
+    ''' A report by region, one page each: a chart on the group rows, a detail cell hidden by a SQL
+    ''' condition, a sum, a chart with a SQL of its own, page numbers. The page header sits at the
+    ''' page's origin: libgdiplus draws printed text at 100/72 of its place, clipped to its cell, so
+    ''' only text at the origin reaches the printed page.
+    ''' </summary>
+    Private Function Report(Mark As String) As PolyReportService
+        Dim Chart As String = "¶Column¶Ventes¶¶¶¶¶¶¶¶¶¶¦¥PRODUIT¶MONTANT¶true¶¶¦"
+        Dim Own As String = "SELECT 'a' AS X, 3 AS Y¶Pie¶Part¶¶¶¶¶¶¶¶¶¶¦¥X¶Y¶true¶¶¦"
+        H.Exec("INSERT INTO POLYREPORT (ID, XML) VALUES (@P0, @P1)", Mark, "<polyreport><params><sql>SELECT 'Nord' AS REGION, 'Pommes' AS PRODUIT, 10 AS MONTANT UNION ALL SELECT 'Nord', 'Poires', 5 UNION ALL SELECT 'Sud', 'Prunes', 7</sql>" &
+            "<printersetting><marge left=""0"" top=""0"" right=""0"" bottom=""0""/></printersetting></params>" &
+            "<pageheader height=""10""><cell left=""0"" top=""0"" width=""120"" height=""8"">Ventes " & Mark & "</cell></pageheader>" &
+            "<group fieldname=""REGION"" linefeed=""after""><headers><header height=""45""><cell left=""0"" top=""0"" width=""80"" height=""6"">Region {REGION}</cell>" &
+            "<chart left=""100"" top=""0"" width=""80"" height=""40"">" & Chart & "</chart></header></headers>" &
+            "<details><detail height=""6""><cell left=""10"" top=""0"" width=""60"" height=""5"">{PRODUIT}</cell><cell left=""80"" top=""0"" width=""30"" height=""5"" hidden=""{MONTANT} &lt; 6"">{MONTANT}</cell></detail></details>" &
+            "<footers><footer height=""45""><cell left=""80"" top=""0"" width=""30"" height=""5"">=sum({MONTANT})</cell><chart left=""100"" top=""0"" width=""80"" height=""40"">" & Own & "</chart></footer></footers></group>" &
+            "<pagefooter height=""10""><cell left=""0"" top=""0"" width=""60"" height=""6"">Page {pagenumber}/{totalpagecount}</cell></pagefooter></polyreport>")
+        Dim Dr As DataRow = TablesDefinition.GetReportParams().NewRow
+        Dr("EMAIL") = "service@example.org"
+        Dr("SUBJECT") = "Rapport " & Mark
+        Dr("PDFNAME") = H.ReportDir & "\service\" & Mark & "-mail.pdf"
+        Dr("TRACE") = "INSERT TRADUCTION(TEXTE, LANGUE) SELECT 'Trace', '" & Mark & "'"
+        Return New PolyReportService(H.Pold, Mark, "", Dr)
+    End Function
+
+    <Fact>
+    Public Sub PrintedToPrinterFileAndMail()
+        Dim Mark As String = Guid.NewGuid.ToString("N").Substring(0, 8), Start As Date = Now.AddSeconds(-1)
+        Dim S As PolyReportService = Report(Mark)
+        S.Print(S._DrParam, Nothing, 1, False)
+        Dim File_ As String = H.ReportDir & "\service\" & Mark & ".pdf"
+        S.Print(File_, False, True)
+        S.SendMail()
+        Dim Gs = Process.Start(New ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=txtwrite -sOutputFile=- " & File_.Replace("\", "/")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(Gs.StandardOutput.ReadToEnd, "Ventes " & Mark).Count)
+        Assert.True(Hosts.WaitFor(Function() Directory.GetFiles(Environment.GetEnvironmentVariable("CUPS_PDF_OUT"), "*.pdf").Any(Function(f) File.GetLastWriteTime(f) >= Start AndAlso PdfText(f).Contains("Ventes " & Mark))))
+        Dim Mail As String = H.Mails().Last
+        Assert.Contains("Subject: Rapport " & Mark, Mail)
+        Assert.Contains(Mark & "-mail.pdf", Mail)
+        Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("%!PS-Adob")), Mail)
+        Assert.Equal(2, H.Scalar("SELECT COUNT(*) FROM TRADUCTION WHERE LANGUE = '" & Mark & "'"))
+    End Sub
+
+    Private Shared Function PdfText(F As String) As String
+        Dim P = Process.Start(New ProcessStartInfo("pdftotext", F & " -") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+        Return P.StandardOutput.ReadToEnd
+    End Function
+
+    <Fact>
+    Public Sub PagesCarryGroupsSumsChartsAndNumbers()
+        Dim S As PolyReportService = Report(Guid.NewGuid.ToString("N").Substring(0, 8))
+        Dim Rows = S.Dt.Rows.Cast(Of DataRow).Where(Function(r) CType(r("ELT"), XmlElement).Name = "cell").Select(Function(r) r("PAGE") & ":" & r("VALUE").ToString).ToList
+        Assert.Equal({"1:Region Nord", "1:Pommes", "1:10", "1:Poires", "1:15", "1:Page 1/2", "2:Region Sud", "2:Prunes", "2:7", "2:7", "2:Page 2/2"}, Rows.Where(Function(r) Not r.Contains("Ventes")).ToArray)
+        Dim Charts = S.Dt.Rows.Cast(Of DataRow).Where(Function(r) CType(r("ELT"), XmlElement).Name = "chart").ToList
+        Assert.Equal(4, Charts.Count)
+        Assert.All(Charts, Sub(r) Assert.IsType(Of Bitmap)(r("VALUE")))
+    End Sub
+End Class
