@@ -370,8 +370,8 @@ Public Class Actions
                     End If
                     If dre.Table.Columns.Count > 2 Then drp("SUBJECT") = dre(2)
                     If dre.Table.Columns.Count > 3 Then drp("BODY") = dre(3)
-                    ' An empty column 4 keeps the current PDFNAME.
-                    If dre.Table.Columns.Count > 4 Then drp("PDFNAME") = If(dre(4) = "", drp("PDFNAME"), dre(4))
+                    ' An empty or null column 4 keeps the current PDFNAME.
+                    If dre.Table.Columns.Count > 4 Then drp("PDFNAME") = If(IsNull(dre(4), "") = "", drp("PDFNAME"), dre(4))
                     If dre.Table.Columns.Count > 5 Then drp("CC") = dre(5)
                     If dre.Table.Columns.Count > 6 Then drp("CCI") = dre(6)
                     If dre.Table.Columns.Count > 7 Then drp("MAILFROM") = dre(7)

@@ -7,9 +7,8 @@ Partial Public Class PolyReportBuild
 
 
     Private Sub AddPageFooter21(Optional OnCompletePage As String = "")
-        AnalyseLastPage()
-        ' A page with no rows gets no footer.
-        If Dt.Select("PAGE = " & PageNumber.ToString).Length > 0 Then 'Les footer ne s'imprime que si il y a une page precedente imprimée en hidden
+        ' A dropped page gets no footer.
+        If AnalyseLastPage() Then 'Les footer ne s'imprime que si il y a une page precedente imprimée en hidden
             If OnCompletePage = "" Or OnCompletePage = "A3" Or OnCompletePage = "A4" Or OnCompletePage Like "B*" Then
                 _y = LimitHDispo
                 SaveHDispo = HDispo
@@ -26,28 +25,31 @@ Partial Public Class PolyReportBuild
             ReplaceTotalPageCount()
             TotalPageCount = 0
             PageNumber = 0
+            ReinitPageCount = False
         End If
     End Sub
 
 
-    Private Sub AnalyseLastPage()
+    Private Function AnalyseLastPage() As Boolean
         Dim r() As DataRow
 
         r = Dt.Select("PAGE = " & CurrentPage.ToString)
-        If r.Length = 0 Then CurrentPage -= 1
 
         For Each dr As DataRow In r
             ' Any row from a normal section keeps the page.
-            If Not {"pageheader", "pagefooter"}.Contains(CType(dr("ELT"), XmlElement).ParentNode.Name) Then Exit Sub
+            If Not {"pageheader", "pagefooter"}.Contains(CType(dr("ELT"), XmlElement).ParentNode.Name) Then Return True
         Next
 
-        ' A page holding only header and footer rows is dropped from the count and its rows
-        ' removed.
+        ' A page holding only header and footer rows, or none, is dropped: its rows removed and
+        ' its number given back.
+        CurrentPage -= 1
+        PageNumber -= 1
         TotalPageCount -= 1
         For i As Integer = r.Length - 1 To 0 Step -1
             Dt.Rows.Remove(r(i))
         Next
-    End Sub
+        Return False
+    End Function
 
     Private Sub NewPageRepeatGroup(ByVal Except As List(Of XmlElement))
         ' No repeated headers on the first page.
@@ -138,7 +140,7 @@ Partial Public Class PolyReportBuild
                 ' HDispo 1000 the threshold is 800. Otherwise the content is split page by page.
                 If ykeepunit > 0 And CDbl(HDispo) * 0.8 > (HNeed + (yStart - ykeepunit) + _y) Then
                     If sSCP = "" Then NewPageRepeatGroup(GetExceptRepeatGroup(Section, GetEltKeepUnit21(Section, Pr)))
-                    _y = MoveObjectInNewPage(ykeepunit, HNeed)
+                    _y = MoveObjectInNewPage(ykeepunit, HNeed + yStart - ykeepunit)
                 Else
                     Dim iloop As Int16 = 0
                     Do

@@ -42,7 +42,7 @@ Partial Public Class PolyReportBuild
 
 
     Private _Zoom As Decimal
-    Dim _Zoom2 As Decimal
+    Dim _Zoom2 As Decimal = 1
     Private _ZoomSave As Decimal
     Public EcrZoom As Decimal = 3.7795275591D
     Public ImpZoom As Decimal = 3.93700787401575D
@@ -184,7 +184,7 @@ Partial Public Class PolyReportBuild
 
         _STFormatSection = New StringFormat(StringFormatFlags.LineLimit)
         _STFormatSection.LineAlignment = StringAlignment.Center
-        _STFormatCell = New StringFormat(StringFormatFlags.LineLimit)
+        _STFormatCell = New StringFormat(StringFormatFlags.LineLimit Or StringFormatFlags.NoClip) 'libgdiplus draws nothing of a text clipped to its rectangle on a printer page
 
         Me.DoubleBuffered = True
         Init()
@@ -300,7 +300,7 @@ Partial Public Class PolyReportBuild
         Else
         End If
 
-        If Not IsDBNull(_DrParam("PRINTER_SETTINGS")) And IsNull(_DrParam("IMP"), "") <> "" AndAlso PrinterIsExists(_DrParam("IMP")) Then
+        If IsNull(_DrParam("IMP"), "") <> "" AndAlso PrinterIsExists(_DrParam("IMP")) Then
 LEND:
         Else
             Dim e As XmlElement = Doc.SelectSingleNode("polyreport/params/printersetting/printername")
@@ -463,7 +463,15 @@ LEND:
 
         MulitColumnStartY = _y
 
-        If {"", "B2", "B4"}.Contains(OnCompletePage) Then
+        ' A keep position holds on its own page only.
+        For Each Pr In PolyReports
+            For Each E As XmlElement In Pr.Doc.SelectNodes("//*[@printy]")
+                E.RemoveAttribute("printy")
+            Next
+        Next
+
+        ' The page after a complete page is a normal one.
+        If {"", "B2", "B4"}.Contains(OnCompletePage) Or OnCompletePage Like "A*" Then
             For Each section As XmlElement In Doc.SelectNodes("polyreport/pageheader")
                 LoadSection21(section, PolyReports(0), 0)
             Next
