@@ -184,21 +184,15 @@ Public Class CrystalTests
         Dim Found As String() = Nothing
         Assert.True(Hosts.WaitFor(Function()
                                       For Each F In Directory.GetFiles(Environment.GetEnvironmentVariable("CUPS_PDF_OUT"), "*.pdf")
-                                          Dim S = Run("pdftotext", "-layout """ & F & """ -")
+                                          Dim S = Hosts.Run("pdftotext", "-layout """ & F & """ -")
                                           If S.Contains(Text) Then
                                               Dim Job = Regex.Match(F, "job_(\d+)\.pdf$").Groups(1).Value
-                                              Found = {Uri.UnescapeDataString(Regex.Match(Run("lpstat", "-W completed -o"), "^(\S+)-" & Job & " ", RegexOptions.Multiline).Groups(1).Value), S}
+                                              Found = {Uri.UnescapeDataString(Regex.Match(Hosts.Run("lpstat", "-W completed -o"), "^(\S+)-" & Job & " ", RegexOptions.Multiline).Groups(1).Value), S}
                                               Return Found(0) <> ""
                                           End If
                                       Next
                                       Return False
                                   End Function))
         Return Found
-    End Function
-
-    Private Function Run(Program As String, Arguments As String) As String
-        Using P = Process.Start(New ProcessStartInfo(Program, Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-            Return P.StandardOutput.ReadToEnd
-        End Using
     End Function
 End Class

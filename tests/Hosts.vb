@@ -100,6 +100,24 @@ Public Class Hosts
         Return True
     End Function
 
+    Public Shared Function Run(Program As String, Arguments As String) As String
+        Using P = Process.Start(New ProcessStartInfo(Program, Arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Return P.StandardOutput.ReadToEnd
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' The PDF that CUPS (cups-pdf) printed holding Text, waited for.
+    ''' </summary>
+    Public Shared Function PrintedPdf(Text As String) As String
+        Dim Found As String = Nothing
+        WaitFor(Function()
+                    Found = Directory.GetFiles(Environment.GetEnvironmentVariable("CUPS_PDF_OUT"), "*.pdf").FirstOrDefault(Function(f) Run("pdftotext", """" & f & """ -").Contains(Text))
+                    Return Found IsNot Nothing
+                End Function)
+        Return Found
+    End Function
+
     Public Shared Function FreePort() As Integer
         Dim L As New TcpListener(Net.IPAddress.Loopback, 0)
         L.Start()

@@ -21,7 +21,7 @@ Public Class PolyGraphTests
 
     <Fact>
     Public Sub LoadsGivenDataAndPrintsFromItsMenu()
-        Dim Mark As String = Guid.NewGuid.ToString("N").Substring(0, 8), Start As Date = Now.AddSeconds(-1)
+        Dim Mark As String = Guid.NewGuid.ToString("N").Substring(0, 8)
         Dim Data As New DataTable
         Data.Columns.Add("MOIS")
         Data.Columns.Add("MONTANT", GetType(Decimal))
@@ -45,13 +45,8 @@ Public Class PolyGraphTests
         G.PolyMenu("__graph__print")
         Tm.Stop()
         Assert.Equal({"Page Setup", "Print"}, Dialogs)
-        Assert.True(Hosts.WaitFor(Function() Directory.GetFiles(Environment.GetEnvironmentVariable("CUPS_PDF_OUT"), "*.pdf").Any(Function(f) File.GetLastWriteTime(f) >= Start AndAlso PdfText(f).Contains("Ventes " & Mark))))
+        Assert.NotNull(Hosts.PrintedPdf("Ventes " & Mark))
     End Sub
-
-    Private Shared Function PdfText(F As String) As String
-        Dim P = Process.Start(New ProcessStartInfo("pdftotext", F & " -") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
-        Return P.StandardOutput.ReadToEnd
-    End Function
 
     <Fact>
     Public Sub SqlRefreshAreasAndSeriesRules()

@@ -37,26 +37,20 @@ Public Class PolyReportServiceTests
 
     <Fact>
     Public Sub PrintedToPrinterFileAndMail()
-        Dim Mark As String = Guid.NewGuid.ToString("N").Substring(0, 8), Start As Date = Now.AddSeconds(-1)
+        Dim Mark As String = Guid.NewGuid.ToString("N").Substring(0, 8)
         Dim S As PolyReportService = Report(Mark)
         S.Print(S._DrParam, Nothing, 1, False)
         Dim File_ As String = H.ReportDir & "\service\" & Mark & ".pdf"
         S.Print(File_, False, True)
         S.SendMail()
-        Dim Gs = Process.Start(New ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=txtwrite -sOutputFile=- " & File_.Replace("\", "/")) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(Gs.StandardOutput.ReadToEnd, "Ventes " & Mark).Count)
-        Assert.True(Hosts.WaitFor(Function() Directory.GetFiles(Environment.GetEnvironmentVariable("CUPS_PDF_OUT"), "*.pdf").Any(Function(f) File.GetLastWriteTime(f) >= Start AndAlso PdfText(f).Contains("Ventes " & Mark))))
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(Hosts.Run("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=txtwrite -sOutputFile=- " & File_.Replace("\", "/")), "Ventes " & Mark).Count)
+        Assert.NotNull(Hosts.PrintedPdf("Ventes " & Mark))
         Dim Mail As String = H.Mails().Last
         Assert.Contains("Subject: Rapport " & Mark, Mail)
         Assert.Contains(Mark & "-mail.pdf", Mail)
         Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("%!PS-Adob")), Mail)
         Assert.Equal(2, H.Scalar("SELECT COUNT(*) FROM TRADUCTION WHERE LANGUE = '" & Mark & "'"))
     End Sub
-
-    Private Shared Function PdfText(F As String) As String
-        Dim P = Process.Start(New ProcessStartInfo("pdftotext", F & " -") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
-        Return P.StandardOutput.ReadToEnd
-    End Function
 
     <Fact>
     Public Sub PagesCarryGroupsSumsChartsAndNumbers()

@@ -57,9 +57,7 @@ Public Class PolyReportTests
 
     ' The text of a printed file (PostScript or PDF), read back by Ghostscript.
     Private Shared Function Text(File As String) As String
-        Dim P = Process.Start(New ProcessStartInfo("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=txtwrite -sOutputFile=- """ & File & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Text = Regex.Replace(P.StandardOutput.ReadToEnd(), "\s+", " ")
-        P.WaitForExit()
+        Return Regex.Replace(Hosts.Run("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=txtwrite -sOutputFile=- """ & File & """"), "\s+", " ")
     End Function
 
     <Fact>

@@ -110,10 +110,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub HttpApiAnswersTheProcedure()
         H.Exec("INSERT API_REPONSE(CHEMIN, REPONSE) VALUES ('stock/42', 'Quantite: 5')")
-        Dim Get_ = Function(Url As String)
-                       Dim P = Process.Start(New ProcessStartInfo("curl", "-s " & H.ApiPrefix & Url) With {.UseShellExecute = False, .RedirectStandardOutput = True})
-                       Return P.StandardOutput.ReadToEnd()
-                   End Function
+        Dim Get_ = Function(Url As String) Hosts.Run("curl", "-s " & H.ApiPrefix & Url)
         Assert.Equal("Quantite: 5", Get_("stock/42"))
         Assert.Equal("Non trouvé", Get_("stock/43"))
         Assert.Equal("Demande non valide", Get_(""))
