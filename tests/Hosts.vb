@@ -108,6 +108,7 @@ Public Class Hosts
 
     ''' <summary>
     ''' The PDF that CUPS (cups-pdf) printed holding Text, waited for.
+    ''' Marks are digits: the host's printed text reads "ff" back as a ligature.
     ''' </summary>
     Public Shared Function PrintedPdf(Text As String) As String
         Dim Found As String = Nothing

@@ -21,7 +21,7 @@ Public Class PolyGraphTests
 
     <Fact>
     Public Sub LoadsGivenDataAndPrintsFromItsMenu()
-        Dim Mark As String = Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim Mark As String = Now.Ticks.ToString
         Dim Data As New DataTable
         Data.Columns.Add("MOIS")
         Data.Columns.Add("MONTANT", GetType(Decimal))

@@ -37,7 +37,7 @@ Public Class PolyReportServiceTests
 
     <Fact>
     Public Sub PrintedToPrinterFileAndMail()
-        Dim Mark As String = Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim Mark As String = Now.Ticks.ToString
         Dim S As PolyReportService = Report(Mark)
         S.Print(S._DrParam, Nothing, 1, False)
         Dim File_ As String = H.ReportDir & "\service\" & Mark & ".pdf"

@@ -155,7 +155,7 @@ Public Class PolyReportTests
 
     <Fact>
     Public Sub PrintsOnItsPrinterWithCopies()
-        Dim Mark As String = Guid.NewGuid.ToString("N"), A As New Actions(H.Pold)
+        Dim Mark As String = Now.Ticks.ToString, A As New Actions(H.Pold)
         Layout("IMP", D(10, C(0, 100, "{ARTICLE} " & Mark)), , "<printername>Microsoft Print to PDF</printername>")
         ' IMP, else the layout's printer.
         For Each K In {({"PDF", "PDF"}), ({"", "Microsoft Print to PDF"})}
