@@ -300,7 +300,7 @@ Partial Public Class PolyReportBuild
         Else
         End If
 
-        If IsNull(_DrParam("IMP"), "") <> "" AndAlso PrinterIsExists(_DrParam("IMP")) Then
+        If Not IsDBNull(_DrParam("PRINTER_SETTINGS")) And IsNull(_DrParam("IMP"), "") <> "" AndAlso PrinterIsExists(_DrParam("IMP")) Then
 LEND:
         Else
             Dim e As XmlElement = Doc.SelectSingleNode("polyreport/params/printersetting/printername")

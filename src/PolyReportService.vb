@@ -80,7 +80,7 @@ Public Class PolyReportService
         _PrintUserParams = PrintUserParams
         _STFormatSection = New StringFormat(StringFormatFlags.LineLimit)
         _STFormatSection.LineAlignment = StringAlignment.Center
-        _STFormatCell = New StringFormat(StringFormatFlags.LineLimit)
+        _STFormatCell = New StringFormat(StringFormatFlags.LineLimit Or StringFormatFlags.NoClip) 'libgdiplus draws nothing of a text clipped to its rectangle on a printer page
         Init()
 
     End Sub

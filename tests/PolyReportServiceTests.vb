@@ -12,9 +12,8 @@ Public Class PolyReportServiceTests
 
     ''' <summary>
     ''' A report by region, one page each: a chart on the group rows, a detail cell hidden by a SQL
-    ''' condition, a sum, a chart with a SQL of its own, page numbers. The page header sits at the
-    ''' page's origin: libgdiplus draws printed text at 100/72 of its place, clipped to its cell, so
-    ''' only text at the origin reaches the printed page.
+    ''' condition, a sum, a chart with a SQL of its own, page numbers. Cells draw their text
+    ''' unclipped, so it reaches the printed page wherever the cell sits.
     ''' </summary>
     Private Function Report(Mark As String) As PolyReportService
         Dim Chart As String = "¶Column¶Ventes¶¶¶¶¶¶¶¶¶¶¦¥PRODUIT¶MONTANT¶true¶¶¦"
@@ -43,8 +42,10 @@ Public Class PolyReportServiceTests
         Dim File_ As String = H.ReportDir & "\service\" & Mark & ".pdf"
         S.Print(File_, False, True)
         S.SendMail()
-        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(Hosts.Run("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=txtwrite -sOutputFile=- " & File_.Replace("\", "/")), "Ventes " & Mark).Count)
-        Assert.NotNull(Hosts.PrintedPdf("Ventes " & Mark))
+        Dim Exported As String = Hosts.Run("gs", "-q -dNOPAUSE -dBATCH -sDEVICE=txtwrite -sOutputFile=- " & File_.Replace("\", "/"))
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(Exported, "Ventes " & Mark).Count)
+        Assert.Contains("Region Nord", Exported)
+        Assert.Contains("Region Nord", Hosts.Run("pdftotext", """" & Hosts.PrintedPdf("Ventes " & Mark) & """ -"))
         Dim Mail As String = H.Mails().Last
         Assert.Contains("Subject: Rapport " & Mark, Mail)
         Assert.Contains(Mark & "-mail.pdf", Mail)

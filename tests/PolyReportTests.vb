@@ -157,12 +157,19 @@ Public Class PolyReportTests
     Public Sub PrintsOnItsPrinterWithCopies()
         Dim Mark As String = Now.Ticks.ToString, A As New Actions(H.Pold)
         Layout("IMP", D(10, C(0, 100, "{ARTICLE} " & Mark)), , "<printername>Microsoft Print to PDF</printername>")
-        ' IMP, else the layout's printer.
-        For Each K In {({"PDF", "PDF"}), ({"", "Microsoft Print to PDF"})}
-            Dim Dp = A.GetPolyReportParams()
-            LoadDatatableWithStringValue(Dp, Params("IMP", "", "", K(0), "imprimer"))
-            Assert.Equal(K(1), New PolyReportBuild("IMP", "QTE = 7", H.Pold, Dp.Rows(0)).PDoc.PrinterSettings.PrinterName)
-        Next
+        ' IMP is kept only with its printer settings; else the layout's printer.
+        Dim Printer = Function(Settings As Object)
+                          Dim Dp = A.GetPolyReportParams()
+                          LoadDatatableWithStringValue(Dp, Params("IMP", "", "", "PDF", "imprimer"))
+                          Dp.Rows(0)("PRINTER_SETTINGS") = Settings
+                          Return New PolyReportBuild("IMP", "QTE = 7", H.Pold, Dp.Rows(0)).PDoc.PrinterSettings.PrinterName
+                      End Function
+        Assert.Equal("Microsoft Print to PDF", Printer(DBNull.Value))
+        Dim Ms As New MemoryStream
+        Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(Ms, New PolyPrinterSetting(New Drawing.Printing.PrinterSettings With {.PrinterName = "PDF"}))
+        Assert.Equal("PDF", Printer(Ms.ToArray))
+        ' A layout that names no printer prints on IMP.
+        Layout("IMP", D(10, C(0, 100, "{ARTICLE} " & Mark)))
         Dim Start As Date = Now.AddSeconds(-1), Out As String = Nothing
         A.ActionPolyReport(Action(Params("IMP", "QTE = 7", "", "PDF", "imprimer", "2")))
         Assert.True(Hosts.WaitFor(Function()
