@@ -53,7 +53,8 @@ Public Class Actions
                     Next
                     Dt.Dispose()
                     Dt = Nothing
-                Catch
+                Catch ex As Exception
+                    WriteErrorInEventLog(_Pold, "Action-" + ex.Message)
                 End Try
             End Sub)
     End Sub
@@ -469,7 +470,7 @@ Public Class Actions
         Dim DtImage As DataTable = _Pold.GetDataQuery("SELECT * FROM Image_Traitement_Table_Image", False, True, Nothing)
         If DtImage Is Nothing Then Exit Sub
         For Each DrImage As DataRow In DtImage.Rows
-            Dim Imger As System.Drawing.Image
+            Dim Imger As System.Drawing.Image = Nothing
             Dim txt As String
             Dim Textdossier As String
             Dim Textext As String
@@ -515,11 +516,13 @@ Public Class Actions
                         Imger.Save((Ntxt & Textext).Replace("\", IO.Path.DirectorySeparatorChar), Imgf)
                         ' The stored image is cleared only after the file is found on disk.
                         If File.Exists(Ntxt & Textext) Then
-                            _Pold.ExecuteQuery("UPDATE IMAGE SET IMAGE = NULL, DOCUMENT_LIE = '" & Ntxt.Replace("'", "''") & "' WHERE ID = '" & DrImage("ID").ToString.Replace("'", "''") & "'")
+                            _Pold.ExecuteQuery("UPDATE IMAGE SET IMAGE = NULL, DOCUMENT_LIE = '" & (Ntxt & Textext).Replace("'", "''") & "' WHERE ID = '" & DrImage("ID").ToString.Replace("'", "''") & "'")
                         End If
 
                     Catch ex As Exception
                         WriteErrorInEventLog(_Pold, "Copie Image : " & ex.Message)
+                    Finally
+                        If Imger IsNot Nothing Then Imger.Dispose()
                     End Try
                 End If
             End If

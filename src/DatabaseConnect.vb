@@ -50,7 +50,11 @@ Public Class DatabaseConnect
             For Each Elt As XmlElement In Elts
                 ExecProgAction(Elt)
             Next
-        Catch
+        Catch ex As Exception
+            ' The list is built again at the next call. The error goes to the event log alone,
+            ' since the database may be what failed.
+            Elts = Nothing
+            WriteErrorInEventLog(Nothing, "ScrutActions-" & ex.Message)
         End Try
     End Sub
 
@@ -95,7 +99,7 @@ Public Class DatabaseConnect
                         RaiseEvent PolyMenuChanged()
                     ElseIf Row("MESSAGE").ToString.ToUpper.StartsWith("ACTION:") Then
                         Dim Ids As String = Row("MESSAGE").ToString.Substring(7)
-                        Dim Sx As String = Pold.GetDataScalar("SELECT XML fROM POLYMENU3 WHERE CONVERT(Nvarchar(MAX), XML) LIKE '%" & Ids.Replace("'", "''") & "%'")
+                        Dim Sx As String = Pold.GetDataScalar("SELECT XML fROM POLYMENU3 WHERE CONVERT(Nvarchar(MAX), XML) LIKE '%<ID>" & Ids.Replace("'", "''") & "</ID>%'")
                         If Sx <> "" Then
                             Dim D As New XmlDocument
                             D.LoadXml(Sx)
@@ -123,7 +127,8 @@ Public Class DatabaseConnect
                     ElseIf Row("MESSAGE").ToString.ToUpper.StartsWith("IMAGE:") Then
                         Action.Image()
                     End If
-                Catch
+                Catch ex As Exception
+                    WriteErrorInEventLog(Pold, "ScrutMessage-" & ex.Message)
                 End Try
                 Pold.ExecuteQuery("DELETE MESSAGE WHERE ID = " & Row("ID").ToString)
             Next
@@ -142,19 +147,26 @@ Public Class DatabaseConnect
                 Listener.Prefixes.Add(ListenString)
                 Listener.Start()
                 Dim Ctx = Listener.GetContext()
-                Dim Request = Ctx.Request
-                If Request.RawUrl.Length > 1 Then
-                    S = Pold.GetDataScalar("EXEC API '" & Request.RawUrl.Substring(1).Replace("'", "''") & "'")
-                Else
-                    S = "Demande non valide"
-                End If
-                If S = "" Then
-                    S = "Non trouvé"
-                End If
-                Dim data As Byte() = Text.Encoding.UTF8.GetBytes(S)
-                Dim OutPutStream As Stream = Ctx.Response.OutputStream
-                OutPutStream.Write(data, 0, data.Length)
-                OutPutStream.Close()
+                Try
+                    Dim Request = Ctx.Request
+                    If Request.RawUrl.Length > 1 Then
+                        S = Pold.GetDataScalar("EXEC API '" & Request.RawUrl.Substring(1).Replace("'", "''") & "'")
+                    Else
+                        S = "Demande non valide"
+                    End If
+                    If S = "" Then
+                        S = "Non trouvé"
+                    End If
+                    Dim data As Byte() = Text.Encoding.UTF8.GetBytes(S)
+                    Dim OutPutStream As Stream = Ctx.Response.OutputStream
+                    OutPutStream.Write(data, 0, data.Length)
+                    OutPutStream.Close()
+                Catch ex As Exception
+                    ' A failed request is dropped and the next one is served. The error goes to
+                    ' the event log alone, since the database may be what failed.
+                    WriteErrorInEventLog(Nothing, "Ecoute API-" & ex.Message)
+                    Ctx.Response.Abort()
+                End Try
                 Listener.Stop()
                 Listener.Close()
             Loop

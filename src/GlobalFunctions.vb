@@ -173,7 +173,7 @@ Module GlobalFunctions
         Dim StrToAdd As New Text.StringBuilder
         If FileName Is Nothing Then Return True
         If HiddenColumn Is Nothing Then HiddenColumn = New List(Of String)
-        If Not IO.Directory.Exists(FileName.Substring(0, FileName.LastIndexOf("\"))) Then
+        If FileName.Contains("\") AndAlso Not IO.Directory.Exists(FileName.Substring(0, FileName.LastIndexOf("\"))) Then
             Try
                 IO.Directory.CreateDirectory(FileName.Substring(0, FileName.LastIndexOf("\")))
             Catch ex As Exception
@@ -196,8 +196,10 @@ Module GlobalFunctions
             StrToAdd.Append(vbCrLf)
         Next
         Try
-            My.Computer.FileSystem.WriteAllText(FileName, StrToAdd.ToString, False, Encoding)
+            My.Computer.FileSystem.WriteAllText(FileName, StrToAdd.ToString, Append, Encoding)
+            Return True
         Catch ex As Exception
+            WriteErrorInEventLog(Nothing, "SaveDataTableToFile-" + ex.Message)
         End Try
         Return False
     End Function
@@ -206,13 +208,13 @@ Module GlobalFunctions
         Return SaveDataTableToXml(Pold.GetDataQuery(SQL, False, False, Nothing), FileName, WithSchema, OpenFile, DataSetName, DataTableName, Encoding)
     End Function
     Public Function SaveDataTableToXml(Dt As DataTable, FileName As String, WithSchema As Boolean, OpenFile As Boolean, DataSetName As String, DataTableName As String, Optional Encoding As System.Text.Encoding = Nothing) As Boolean
+        Dim Dts As DataSet = New DataSet(If(DataSetName = "", "root", DataSetName))
         Try
             ' This renames the caller's table.
             Dt.TableName = If(DataTableName = "", "data", DataTableName)
-            Dim Dts As DataSet = New DataSet(If(DataSetName = "", "root", DataSetName))
             ' The table is put in a new DataSet so the XML root gets DataSetName.
             Dts.Tables.Add(Dt)
-            If Not IO.Directory.Exists(FileName.Substring(0, FileName.LastIndexOf("\"))) Then IO.Directory.CreateDirectory(FileName.Substring(0, FileName.LastIndexOf("\")))
+            If FileName.Contains("\") AndAlso Not IO.Directory.Exists(FileName.Substring(0, FileName.LastIndexOf("\"))) Then IO.Directory.CreateDirectory(FileName.Substring(0, FileName.LastIndexOf("\")))
             ' WithSchema writes a DiffGram. Otherwise no schema is written.
             Dts.WriteXml(FileName, IIf(WithSchema, XmlWriteMode.DiffGram, XmlWriteMode.IgnoreSchema))
             ' Detaches the table again, because a DataTable can belong to only one DataSet at a
@@ -221,6 +223,7 @@ Module GlobalFunctions
             Return True
         Catch ex As Exception
             WriteErrorInEventLog(Nothing, "SaveDataTableToXml-" + ex.Message)
+            Dts.Tables.Clear()
         End Try
         Return False
     End Function
@@ -299,8 +302,8 @@ Module GlobalFunctions
             If SenderFromIni = "" Then SenderFromIni = UserFromIni
 
             Msg.To.Add(MailTo)
-            AddCC(CC, Msg)
-            AddCC(CCi, Msg)
+            AddCC(CC, Msg.CC)
+            AddCC(CCi, Msg.Bcc)
             Msg.From = New Mail.MailAddress(SenderFromIni)
             Msg.Subject = Subject
             Msg.Body = Body
@@ -362,15 +365,15 @@ Module GlobalFunctions
     End Function
 
     ''' <summary>
-    ''' Adds a semicolon-separated list to CC. An address that MailMessage rejects, including the
-    ''' empty piece after a trailing ";", is skipped silently.
+    ''' Adds a semicolon-separated list to CC or Bcc. An address that MailMessage rejects, including
+    ''' the empty piece after a trailing ";", is skipped silently.
     ''' </summary>
-    Private Sub AddCC(EMails As String, Mail As MailMessage)
+    Private Sub AddCC(EMails As String, Mail As MailAddressCollection)
         If EMails = "" Then Exit Sub
         Dim List As String() = EMails.Split(";")
         For Each EMail As String In List
             Try
-                Mail.CC.Add(EMail)
+                Mail.Add(EMail)
             Catch ex As Exception
 
             End Try
@@ -395,7 +398,7 @@ Module GlobalFunctions
     End Function
     Public Function ColumnIsNumeric(Dc As DataColumn) As Boolean
         If Dc Is Nothing Then Return False
-        If {"System.Int32", "System.Short", "System.Int64", "System.Decimal", "System.Int", "System.Single"}.Contains(Dc.DataType.ToString) Then Return True
+        If {"System.Int32", "System.Int16", "System.Int64", "System.Decimal", "System.Double", "System.Single"}.Contains(Dc.DataType.ToString) Then Return True
         Return False
     End Function
 
@@ -499,6 +502,7 @@ Module GlobalFunctions
                 Next
             End If
         Catch ex As Exception
+            WriteErrorInEventLog(Pold, "GetFilesAssociatesDocs-" + ex.Message)
         End Try
         Return I
     End Function
@@ -539,9 +543,9 @@ Module GlobalFunctions
 
         Dim ColType As String = Dt.Columns(FieldName).DataType.ToString
         Select Case ColType
-            Case "System.Decimal", "System.Int", "System.Short", "System.Int32", "System.Int64"
+            Case "System.Decimal", "System.Int", "System.Int16", "System.Int32", "System.Int64"
                 Try
-                    Dim S As String = Dt.Select("[" + FieldName + "] <> 0")(0)(FieldName)
+                    Dim S As String = Convert.ToString(Dt.Select("[" + FieldName + "] <> 0")(0)(FieldName), Globalization.CultureInfo.InvariantCulture)
                     Dim S0 As String() = S.Split(".")
                     Return "N" + If(S0.Length = 1, "0", S0(1).Length.ToString)
                 Catch ex As Exception
@@ -573,9 +577,13 @@ Module GlobalFunctions
         If Text = "" Then Return F
         Dim SzBase As New SizeF(Sz.Width, 5000)
         Dim RealSize As SizeF = g.MeasureString(Text, F, SzBase)
+        Dim FontIn As Font = F
         While RealSize.Height > Sz.Height
             If F.Size - 0.8 < MinimumSizeFont Then Exit While
-            F = New Font(F.FontFamily, CSng(F.Size - (0.2)), F.Style)
+            Dim Shrunk As New Font(F.FontFamily, CSng(F.Size - (0.2)), F.Style)
+            ' Only the fonts made here are disposed, the caller's own font is kept.
+            If F IsNot FontIn Then F.Dispose()
+            F = Shrunk
             RealSize = g.MeasureString(Text, F, SzBase)
         End While
         Return F
@@ -725,17 +733,17 @@ Module GlobalFunctions
     ''' </summary>
     Public Function GetSizeString(S As String, F As Font, Optional width As Single = -1, Optional Ft As StringFormat = Nothing, Optional SizeBase As SizeF = Nothing) As SizeF
         Try
-            Dim Pnl As New Panel
-            Dim g As Graphics = Pnl.CreateGraphics
-            If SizeBase = Nothing Then
-                If width = -1 Then
-                    Return g.MeasureString(S, F)
+            Using Pnl As New Panel, g As Graphics = Pnl.CreateGraphics
+                If SizeBase = Nothing Then
+                    If width = -1 Then
+                        Return g.MeasureString(S, F)
+                    Else
+                        Return g.MeasureString(S, F, CInt(width), Ft)
+                    End If
                 Else
-                    Return g.MeasureString(S, F, CInt(width), Ft)
+                    Return g.MeasureString(S, F, SizeBase, Ft)
                 End If
-            Else
-                Return g.MeasureString(S, F, SizeBase, Ft)
-            End If
+            End Using
         Catch ex As Exception
             Return New SizeF(width, 30)
         End Try
@@ -770,6 +778,7 @@ Module GlobalFunctions
         Dim g As Graphics = Graphics.FromImage(NewBmp)
         Dim Size As New Rectangle(0, 0, Width, Height)
         g.DrawImage(Bmp, Size, 0, 0, Width, Height, GraphicsUnit.Pixel)
+        g.Dispose()
         Return NewBmp
     End Function
 End Module

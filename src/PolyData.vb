@@ -92,7 +92,9 @@ Public Class PolyData
         Else
             Try
                 _Da.Fill(_Dt2)
-            Catch
+            Catch ex As Exception
+                ' Written to the event log alone: the journal is in the database, which may be what failed.
+                WriteErrorInEventLog(Nothing, SQLString & vbLf & ex.Message)
                 _CN.Dispose()
                 Return Nothing
             End Try

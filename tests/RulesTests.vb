@@ -70,10 +70,30 @@ Public Class RulesTests
         Dim F As String = H.Folder & "\texte\table.txt"
         SaveDataTableToFile(Dt, F, False, True, "VBTAB", False, Nothing, New List(Of String) From {"CACHE"})
         Assert.Equal({"NOM" & vbTab & "AGE", "Ana" & vbTab & "30", "Bo" & vbTab}, File.ReadAllLines(Path.Combine(H.Folder, "texte", "table.txt")))
-        SaveDataTableToFile(Dt, F, False, False, ";")
+        Assert.True(SaveDataTableToFile(Dt, F, False, False, ";"))
         Assert.Equal("Bo;y;", File.ReadAllLines(Path.Combine(H.Folder, "texte", "table.txt"))(1))
+        Assert.True(SaveDataTableToFile(Dt, F, True, False, ";"))
+        Assert.Equal({"Ana;x;30", "Bo;y;", "Ana;x;30", "Bo;y;"}, File.ReadAllLines(Path.Combine(H.Folder, "texte", "table.txt")))
         Assert.True(SaveDataTableToFile(CType(Nothing, DataTable), F))
         Assert.False(SaveDataTableToFile(Dt, ""))
+    End Sub
+
+    <Fact>
+    Public Sub NumericColumns()
+        Assert.True(ColumnIsNumeric(New DataColumn("D", GetType(Double))))
+        Assert.True(ColumnIsNumeric(New DataColumn("S", GetType(Short))))
+        Assert.False(ColumnIsNumeric(New DataColumn("T", GetType(String))))
+        Dim Dt As New DataTable
+        Dt.Columns.Add("M", GetType(Decimal))
+        Dt.Rows.Add(0D)
+        Dt.Rows.Add(12.5D)
+        Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+            Assert.Equal("N1", GetStandardFormatDecimal(Dt, "M"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
     End Sub
 
     <Fact>

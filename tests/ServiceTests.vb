@@ -65,7 +65,7 @@ Public Class ServiceTests
     <Fact>
     Public Sub MessagesAreHandledThenDeleted()
         H.Message("QUERY:INSERT TRADUCTION(TEXTE, LANGUE) SELECT 'Requete', 'x'")
-        H.Message("MAIL:to@example.orgÐcc@example.orgÐÐObjet du messageÐLigne 1" & vbLf & "Ligne 2Ð")
+        H.Message("MAIL:to@example.orgÐcc@example.orgÐcci@example.orgÐObjet du messageÐLigne 1" & vbLf & "Ligne 2Ð")
         H.Message("REPORT:inexistant.rpt")
         H.Message("INCONNU")
         H.Exec("INSERT POLYMENU3(ID, XML) VALUES ('Menu', @P0)", "<polymenus>" & ActionsXml("A42", {"requête", "", "false", Insert("Action")}) & "</polymenus>")
@@ -78,6 +78,9 @@ Public Class ServiceTests
         Assert.Contains("Subject: Objet du message", Mail)
         Assert.Contains("Ligne 1<br>Ligne 2", Mail)
         Assert.Contains("Cc: cc@example.org", Mail)
+        ' The blind copy is sent but named in no header.
+        Assert.Matches("X-RcptTo: .*cci@example.org", Mail)
+        Assert.DoesNotMatch("Cc: .*cci@", Mail)
     End Sub
 
     <Fact>
@@ -105,12 +108,25 @@ Public Class ServiceTests
         Threading.Thread.Sleep(1000)
         Assert.Equal(1, Count("Planifie"))
         Assert.Equal(0, Count("Trop tot"))
+        ' A list that fails to load is logged, and loaded again at the next call.
+        Dim Since As Date = Now.AddSeconds(-1)
+        H.Exec("UPDATE POLYMENU3 SET XML = '<polymenus/><polymenus/>' WHERE ID = 'Programmation'")
+        H.Message("PolyMenuChanged")
+        H.Db.ScrutMessage()
+        H.Db.ScrutActions()
+        Assert.Contains(New EventLog("Application").Entries.Cast(Of EventLogEntry), Function(e) e.Source = "MiriNix" And e.Message.StartsWith("ScrutActions-") And e.TimeWritten >= Since)
+        Dim Again = XElement.Parse(ActionsXml("", {"requête", "", "", Insert("Repris")}))
+        Again.Add(New XElement("progaction", New XElement("DocumentElement", New XElement("progaction",
+            New XElement("ID", "P9"), New XElement("DATE_APPLICATION", "2020-01-01T00:00:00"), New XElement("TYPE_FREQUENCE", "Jour")))))
+        H.Exec("UPDATE POLYMENU3 SET XML = @P0 WHERE ID = 'Programmation'", New XElement("polymenus", Again).ToString)
+        H.Db.ScrutActions()
+        Assert.True(Hosts.WaitFor(Function() Count("Repris") = 1))
     End Sub
 
     <Fact>
     Public Sub HttpApiAnswersTheProcedure()
         H.Exec("INSERT API_REPONSE(CHEMIN, REPONSE) VALUES ('stock/42', 'Quantite: 5')")
-        Dim Get_ = Function(Url As String) Hosts.Run("curl", "-s " & H.ApiPrefix & Url)
+        Dim Get_ = Function(Url As String) Hosts.Run("curl", "-s --retry 5 --retry-connrefused " & H.ApiPrefix & Url)
         Assert.Equal("Quantite: 5", Get_("stock/42"))
         Assert.Equal("Non trouvé", Get_("stock/43"))
         Assert.Equal("Demande non valide", Get_(""))
@@ -182,7 +198,7 @@ Public Class ServiceTests
         Assert.Equal(3, Image.FromFile(Path.Combine(H.ReportDir, "images", "photo (1).png")).Height)
         Assert.True(File.Exists(Path.Combine(H.ReportDir, "images", "photo.png")))
         Assert.Equal(0, H.Scalar("SELECT COUNT(*) FROM Image_Traitement_Table_Image"))
-        Assert.Equal(2, H.Scalar("SELECT COUNT(*) FROM IMAGE WHERE DOCUMENT_LIE LIKE '%photo%'"))
+        Assert.Equal(2, H.Scalar("SELECT COUNT(*) FROM IMAGE WHERE DOCUMENT_LIE LIKE '%photo%.png'"))
     End Sub
 
     <Fact>
