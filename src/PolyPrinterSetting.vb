@@ -26,3 +26,18 @@ Public Class PolyPrinterSetting
         Return Ps
     End Function
 End Class
+
+''' <summary>
+''' Binder of the BinaryFormatter that reads PRINTER_SETTINGS: it admits the types a
+''' PolyPrinterSetting holds and refuses any other, so no other type is made from those bytes.
+''' </summary>
+Public Class PolyPrinterSettingBinder
+    Inherits Runtime.Serialization.SerializationBinder
+
+    Public Overrides Function BindToType(AssemblyName As String, TypeName As String) As Type
+        For Each T As Type In {GetType(PolyPrinterSetting), GetType(Duplex)}
+            If TypeName = T.FullName Then Return T
+        Next
+        Throw New Runtime.Serialization.SerializationException("PRINTER_SETTINGS: type refusé " & TypeName)
+    End Function
+End Class

@@ -340,7 +340,7 @@ LEND:
 
                 Dim bf As Byte() = _DrParam("PRINTER_SETTINGS")
                 Dim ms As New System.IO.MemoryStream(bf)
-                Dim bff As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                Dim bff As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter() With {.Binder = New PolyPrinterSettingBinder}
                 Dim ps1 As PolyPrinterSetting
                 ps1 = bff.Deserialize(ms)
                 PDoc.PrinterSettings = ps1.GetPrinterSettings

@@ -222,7 +222,7 @@ ListeImp:
             Try
                 Dim B As Byte() = _DrParam("PRINTER_SETTINGS")
                 Dim MStr As New MemoryStream(B)
-                Dim bf1 As New BinaryFormatter
+                Dim bf1 As New BinaryFormatter With {.Binder = New PolyPrinterSettingBinder}
                 Dim pt As PolyPrinterSetting = bf1.Deserialize(MStr)
                 PDoc.PrinterSettings = pt.getPrinterSettings()
             Catch ex As Exception

@@ -51,6 +51,19 @@ Public Class PolyReportServiceTests
         Assert.Contains(Mark & "-mail.pdf", Mail)
         Assert.Contains(Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("%!PS-Adob")), Mail)
         Assert.Equal(2, H.Scalar("SELECT COUNT(*) FROM TRADUCTION WHERE LANGUE = '" & Mark & "'"))
+        ' Printer settings kept with IMP are read back; the bytes of another type are refused.
+        Dim Saved = Function(O As Object)
+                        Dim Ms As New MemoryStream
+                        Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(Ms, O)
+                        Return Ms.ToArray
+                    End Function
+        S._DrParam("IMP") = "PDF"
+        S._DrParam("PRINTER_SETTINGS") = Saved(New PolyPrinterSetting(New Drawing.Printing.PrinterSettings With {.PrinterName = "PDF", .Copies = 3}))
+        S.SetPrinterParams()
+        Assert.Equal(("PDF", 3S), (S.PDoc.PrinterSettings.PrinterName, S.PDoc.PrinterSettings.Copies))
+        S._DrParam("PRINTER_SETTINGS") = Saved(New List(Of String) From {Mark})
+        S.SetPrinterParams()
+        Assert.Contains("ErrPrintSet: PRINTER_SETTINGS: type refusé System.Collections.Generic.List", H.Journal())
     End Sub
 
     <Fact>

@@ -162,12 +162,20 @@ Public Class PolyReportTests
                           Dim Dp = A.GetPolyReportParams()
                           LoadDatatableWithStringValue(Dp, Params("IMP", "", "", "PDF", "imprimer"))
                           Dp.Rows(0)("PRINTER_SETTINGS") = Settings
-                          Return New PolyReportBuild("IMP", "QTE = 7", H.Pold, Dp.Rows(0)).PDoc.PrinterSettings.PrinterName
+                          Return New PolyReportBuild("IMP", "QTE = 7", H.Pold, Dp.Rows(0)).PDoc.PrinterSettings
                       End Function
-        Assert.Equal("Microsoft Print to PDF", Printer(DBNull.Value))
-        Dim Ms As New MemoryStream
-        Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(Ms, New PolyPrinterSetting(New Drawing.Printing.PrinterSettings With {.PrinterName = "PDF"}))
-        Assert.Equal("PDF", Printer(Ms.ToArray))
+        Assert.Equal("Microsoft Print to PDF", Printer(DBNull.Value).PrinterName)
+        Dim Saved = Function(Setting As PolyPrinterSetting)
+                        Dim Ms As New MemoryStream
+                        Call New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(Ms, Setting)
+                        Return Ms.ToArray
+                    End Function
+        Dim Ps = Printer(Saved(New PolyPrinterSetting(New Drawing.Printing.PrinterSettings With {.PrinterName = "PDF", .Copies = 3})))
+        Assert.Equal(("PDF", 3S), (Ps.PrinterName, Ps.Copies))
+        ' The bytes of another type, even one derived from PolyPrinterSetting, are not read: IMP
+        ' stays, without their settings.
+        Ps = Printer(Saved(New OtherSetting(New Drawing.Printing.PrinterSettings With {.PrinterName = "PDF", .Copies = 3})))
+        Assert.Equal(("PDF", 1S), (Ps.PrinterName, Ps.Copies))
         ' A layout that names no printer prints on IMP.
         Layout("IMP", D(10, C(0, 100, "{ARTICLE} " & Mark)))
         Dim Start As Date = Now.AddSeconds(-1), Out As String = Nothing
@@ -184,6 +192,15 @@ Public Class PolyReportTests
         Assert.Contains("/printers/PDF", S)
         Assert.Equal(2, Job(S.IndexOf("copies") + 11))
     End Sub
+
+    <Serializable>
+    Private Class OtherSetting
+        Inherits PolyPrinterSetting
+
+        Public Sub New(Settings As Drawing.Printing.PrinterSettings)
+            MyBase.New(Settings)
+        End Sub
+    End Class
 
     Private Shared Function Action(Parameters As String) As DataRow
         Dim Dt As New DataTable
