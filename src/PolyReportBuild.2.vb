@@ -462,6 +462,7 @@ Partial Public Class PolyReportBuild
             If Elt.GetAttribute("linkparent") <> "" Then FilterDatas = Elt.GetAttribute("linkchild") & " = '" & PrParent.DrPrint(Elt.GetAttribute("linkparent")).ToString.Replace("'", "''") & "'"
             If Elt.GetAttribute("filter") <> "" Then FilterDatas += If(FilterDatas = "", "", " AND ") + ReplaceAccodanceReport21(Elt, Elt.GetAttribute("filter"), PrParent, PrParent.DrPrint, False, True, False)
         Catch
+            If SR IsNot Nothing Then Dt.Rows.Remove(SR)
             Return 0
         End Try
 

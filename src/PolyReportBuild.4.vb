@@ -109,6 +109,7 @@ Partial Public Class PolyReportBuild
 
                 Dim sf As New StringFormat(StringFormatFlags.LineLimit)
                 Dim s As SizeF = If(Autoheight, New SizeF(r.Width, r.Height), GetSizeString(Value, GetFont(Elt, PR, Value, New SizeF(r.Width, r.Height)), r.Width, sf))
+                sf.Dispose()
                 ' Formulas and single-line text that do not fit are deferred to DtWait, not
                 ' placed. Multi-line text is turned into RTF with the requested alignment.
                 If s.Height > r.Height Then
@@ -218,9 +219,9 @@ Partial Public Class PolyReportBuild
         ' Search order is footer, detail, then header, and the first match wins.
         Dim Elt As XmlElement = Pr.Doc.ChildNodes(0).SelectSingleNode("descendant::footer[@id='" & Id & "']")
         If Elt Is Nothing Then
-            Elt = Doc.ChildNodes(0).SelectSingleNode("descendant::detail[@id='" & Id & "']")
+            Elt = Pr.Doc.ChildNodes(0).SelectSingleNode("descendant::detail[@id='" & Id & "']")
             If Elt Is Nothing Then
-                Elt = Doc.ChildNodes(0).SelectSingleNode("descendant::header[@id='" & Id & "']")
+                Elt = Pr.Doc.ChildNodes(0).SelectSingleNode("descendant::header[@id='" & Id & "']")
                 If Elt Is Nothing Then
                     Return Nothing
                 Else

@@ -115,11 +115,11 @@ Partial Public Class PolyReportBuild
             If SzMagicFont = Nothing Then
                 Return New Font(FontFamily, CType(FontSize, Single), Style)
             Else
-                Dim Ft As Font = New Font(FontFamily, CType(FontSize, Single), Style)
                 ' Only the fitted size is kept. The font is rebuilt below with the original family
                 ' and style.
-                Ft = GetMagicSizeFont(Me.CreateGraphics, Value, Ft, SzMagicFont, 4)
-                FontSize = CDec(Ft.Size)
+                Using G As Graphics = Me.CreateGraphics, Ft As New Font(FontFamily, CType(FontSize, Single), Style), Fitted As Font = GetMagicSizeFont(G, Value, Ft, SzMagicFont, 4)
+                    FontSize = CDec(Fitted.Size)
+                End Using
             End If
 
             Return New Font(FontFamily, CType(FontSize, Single), Style)
@@ -262,6 +262,7 @@ Partial Public Class PolyReportBuild
     End Sub
 
     Friend Sub Uniform(Prop As String)
+        If CurrentCell() Is Nothing Then Exit Sub
         PushUndo()
 
         Dim Elt As XmlElement

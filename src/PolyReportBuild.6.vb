@@ -307,7 +307,7 @@ Partial Public Class PolyReportBuild
                         If X.Name = "group" Then
                             ' Goes down nested groups until one without an inner group, then takes
                             ' its details.
-                            While X.Name = "group"
+                            While X IsNot Nothing AndAlso X.Name = "group"
                                 If X.SelectSingleNode("group") Is Nothing Then
                                     X = X.SelectSingleNode("details")
                                 Else

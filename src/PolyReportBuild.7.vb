@@ -345,7 +345,7 @@ Partial Public Class PolyReportBuild
 
         If ExportPDF Then
             ' A PDF export stops when no PDF printer is found.
-            If GetPrinterPDF() = "" Then Exit Sub
+            If GetPrinterPDF() = "" Then _Zoom2 = Zoom : Exit Sub
             PDoc.PrinterSettings.PrinterName = GetPrinterPDF()
         Else
             SetPrinterParams()
@@ -369,6 +369,7 @@ Partial Public Class PolyReportBuild
                     PDoc.PrinterSettings.ToPage = 0
                     Trace(IsNull(_DrParam("TRACE"), ""), Filename)
                 Catch ex As Exception
+                    WriteErrorInEventLog(Pold, "Erreur lors de l'impression ou export." & vbCrLf & ex.Message)
                 End Try
             End If
         Else
@@ -401,6 +402,7 @@ Partial Public Class PolyReportBuild
                         Trace(IsNull(_DrParam("TRACE"), ""), PDoc.PrinterSettings.PrintFileName)
                     Catch : End Try
                 Catch ex As Exception
+                    WriteErrorInEventLog(Pold, "Erreur lors de l'impression ou export." & vbCrLf & ex.Message)
                 End Try
             End If
         End If

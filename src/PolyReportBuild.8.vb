@@ -155,7 +155,7 @@ Public Class PolyReportRTB
             Case Keys.Escape
                 RaiseEvent Escape()
         End Select
-        Return False
+        Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
     Public Sub New()

@@ -165,9 +165,9 @@ Partial Public Class PolyReportBuild
         _XmlAction = __XmlAction
         _ActionNumber = __ActionNumber
 
-        QrCodeString = Pold.GetParameter("QRCodeLink")
+        QrCodeString = If(Pold Is Nothing, "", Pold.GetParameter("QRCodeLink"))
 
-        Dim Ft = GetFontFromString(Pold.GetParameter("Font PolyReprot par defaut"))
+        Dim Ft = GetFontFromString(If(Pold Is Nothing, "", Pold.GetParameter("Font PolyReprot par defaut")))
         If Ft Is Nothing Then
             _FtBase = New Font("Arial", 10)
         Else

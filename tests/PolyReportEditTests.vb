@@ -84,6 +84,8 @@ Public Class PolyReportEditTests
     <Fact>
     Public Sub UndoRedo()
         Dim P = Load("EDIT-UNDO")
+        ' With no current cell, Uniform changes nothing and stores no undo state.
+        P.Uniform("width")
         Cell(P, "Titre").SetAttribute("selected", "true")
         Dim S0 = P.Doc.OuterXml
         P.ApplyProperty("forecolor", "Red")

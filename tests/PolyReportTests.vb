@@ -151,6 +151,13 @@ Public Class PolyReportTests
         Assert.Equal(20 * P.ImpZoom, CDec(Row(P, "Art2")("X")), 3)
         ' The footers go to the bottom of the page, above its margin.
         Assert.Equal(P.Height - 10 * P.ImpZoom, P.Dt.Select("PAGE = 1").Max(Function(r) CDec(r("Y") + r("H"))), 3)
+        ' A frame of a subreport that ends at a section of that subreport follows it to the page
+        ' bottom.
+        Layout("SUBE", "<group fieldname=""CLIENT""><headers><header height=""10""><line left=""0"" top=""0"" width=""0"" height=""0"" endsection=""d1"" border-left=""solid;1;Black""/>" &
+               "</header></headers><details><detail id=""d1"" height=""10"" printbottompage=""true"">" & C(0, 50, "{ARTICLE}") & "</detail></details></group>")
+        P = Render("SUBE-MAIN", D(20, "<subreport left=""0"" top=""0"" width=""100"" height=""10"" reportname=""SUBE"" filter=""QTE = 1""/>"), "QTE = 1")
+        Dim Frame = P.Dt.Select().First(Function(r) CType(r("ELT"), XmlElement).Name = "line")
+        Assert.Equal(CDec(Row(P, "Art1")("Y")) - 1, CDec(Frame("Y") + Frame("H")), 3)
     End Sub
 
     <Fact>
