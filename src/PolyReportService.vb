@@ -501,7 +501,7 @@ ListeImp:
                     Dim Col As DataColumn = Dr.Table.Columns(Elt.GetAttribute("fieldname"))
                     Dim Value As String = IsNull(Dr(Elt.GetAttribute("fieldname")), "").ToString.Replace("'", "''")
                     If ColumnIsNumeric(Col) Then
-                        Filter &= "ISNULL([" & Elt.GetAttribute("fieldname") & "],0)=" & If(Value = "", "0", Value) & " AND "
+                        Filter &= "ISNULL([" & Elt.GetAttribute("fieldname") & "],0)=" & If(Value = "", "0", Value.Replace(",", ".")) & " AND "
                     Else
                         Filter &= "ISNULL([" & Elt.GetAttribute("fieldname") & "],'')='" & Dr(Elt.GetAttribute("fieldname")).ToString.Replace("'", "''") & "' AND "
                     End If
@@ -606,7 +606,7 @@ ListeImp:
 
                 If Elt.Name = "subreport" Then
                     Dim iTop As Int16 = LoadSubReport(Elt, Pr, GetPrintBottom(Section))
-                    EmptySect = iTop = 0
+                    If iTop <> 0 Then EmptySect = False
                     If iTop = -1 Then
                         Rh = 0
                     Else
@@ -907,6 +907,8 @@ ListeImp:
                             DtWait.Rows.RemoveAt(i)
                             If R.Height > YMin Then YMin = R.Height
                         End If
+                    Else
+                        DtWait.Rows.RemoveAt(i)
                     End If
                 Next i
             Loop
@@ -927,7 +929,7 @@ ListeImp:
 
             Ytt = BaseY
 
-            Dim drs As DataRow() = Dt.Select("Y >= " & Ytt.ToString & " AND PAGE = " & (_PageNumber - 1).ToString, "Y,H")
+            Dim drs As DataRow() = Dt.Select("Y >= " & Ytt.ToString.Replace(",", ".") & " AND PAGE = " & (_CurrentPage - 1).ToString, "Y,H")
 
             If drs.Length > 0 Then
                 BaseY = If(drs(0)("ELT").ParentNode.Name <> "pagefooter", drs(0)("Y"), BaseY) - _y
@@ -937,7 +939,7 @@ ListeImp:
                     'Si il y a un element qui est un pagefooter, c'était dernier et rien ne change sur cette page
                     If CType(Elt.ParentNode, Xml.XmlElement).Name <> "pagefooter" Then
                         dr("Y") -= BaseY
-                        dr("PAGE") = _PageNumber
+                        dr("PAGE") = _CurrentPage
                         If Elt.Name = "line" Then
                             If dr("W") = 0 And Elt.GetAttribute("endsection") <> "" Then dr("H") = -1
                         ElseIf Elt.Name = "subreport" Then
@@ -1127,7 +1129,7 @@ ListeImp:
                     For i As Integer = Dt.Rows.Count - 1 To 0 Step -1
                         If Dt.Rows(i)("ELT") Is Elt Then
                             If Dt.Rows(i)("H") = -1 Then
-                                If Dt.Rows(i)("PAGE") < _PageNumber Then
+                                If Dt.Rows(i)("PAGE") < _CurrentPage Then
                                     Dt.Rows(i)("H") = Height - _mgbottom - _HeightPageFooter - Dt.Rows(i)("Y")
                                 Else
                                     Dt.Rows(i)("H") = _y - Dt.Rows(i)("Y")
@@ -1140,7 +1142,7 @@ ListeImp:
                 RepeatRectPR = Nothing
 
                 Dim Sz As Decimal
-                If _PageNumber > PageFin Then
+                If _CurrentPage > PageFin Then
                     Sz = -1
                 Else
                     Sz = _y - YFin
@@ -2035,7 +2037,7 @@ ListeImp:
             If IsNull(dtGraph.Rows(0)("SQL"), "") = "" Then
                 Dim GroupField As String = GetGroupByXmlElement(Elt)
                 'Filtre des données seulement pour le group visible  s'il y a un group
-                Dim Drss As DataRow() = Pr.Datas.Select("[" & GroupField & "] = '" & IsNull(Pr.DrPrint(GroupField), "").ToString.Replace("'", "''") & "'")
+                Dim Drss As DataRow() = If(GroupField = "", Pr.Datas.Select(), Pr.Datas.Select("[" & GroupField & "] = '" & IsNull(Pr.DrPrint(GroupField), "").ToString.Replace("'", "''") & "'"))
                 Drs = Pr.Datas.Clone
                 For Each D As DataRow In Drss
                     Drs.ImportRow(D)
@@ -2062,7 +2064,7 @@ ListeImp:
         If Elt.Name = "group" Then
             Return Elt.GetAttribute("fieldname")
         Else
-            Return GetGroupByXmlElement(Elt.ParentNode)
+            Return GetGroupByXmlElement(TryCast(Elt.ParentNode, Xml.XmlElement))
         End If
 
     End Function
@@ -2205,6 +2207,7 @@ SuiteCell:
                 If L.Length = 3 Then
                     If L(0).ToLower <> "none" Then
                         Dim Pen As New Pen(GetColor(L(2), Color.Black), L(1)) With {.DashStyle = Me.GetDashStyle(L(0))}
+                        R.Offset(Hardx, Hardy)
                         RotationGraphic(g, rotation, R)
                         g.DrawEllipse(Pen, R)
                         g.ResetTransform()
