@@ -62,20 +62,18 @@ Public Class PolyGraph
             ' The default font is written back into the definition row, so later reads of that row
             ' see it.
             If IsDBNull(.Item("TITRE_POLICE")) Then .Item("TITRE_POLICE") = "[Font: Name=Arial, Size=14]"
-            ' This relies on there being one title per area, in area order, so the title index
-            ' equals the area index.
+            ' The title just added is the last one: a reused area has had all titles cleared.
             Ch.Titles.Add(IndexChart.ToString)
-            Ch.Titles(IndexChart).Text = IsNull(.Item("TITRE"), "")
-            Ch.Titles(IndexChart).Font = GetFontFromString(.Item("TITRE_POLICE"))
-            Ch.Titles(IndexChart).ForeColor = GetColor(IsNull(.Item("TITRE_POLICE_COULEUR"), ""), Color.Black)
-            Ch.Titles(IndexChart).DockedToChartArea = IndexChart.ToString
-            ' TitleX and TitleY always target the first chart area, whatever IndexChart is.
-            TitleX = IsNull(.Item("TITRE_X"), "")
+            Ch.Titles(Ch.Titles.Count - 1).Text = IsNull(.Item("TITRE"), "")
+            Ch.Titles(Ch.Titles.Count - 1).Font = GetFontFromString(.Item("TITRE_POLICE"))
+            Ch.Titles(Ch.Titles.Count - 1).ForeColor = GetColor(IsNull(.Item("TITRE_POLICE_COULEUR"), ""), Color.Black)
+            Ch.Titles(Ch.Titles.Count - 1).DockedToChartArea = IndexChart.ToString
+            Ch.ChartAreas(IndexChart).AxisX.Title = IsNull(.Item("TITRE_X"), "")
             If IsDBNull(.Item("TITRE_X_POLICE")) Then .Item("TITRE_X_POLICE") = "[Font: Name=Arial, Size=14]"
             Ch.ChartAreas(IndexChart).AxisX.TitleFont = GetFontFromString(.Item("TITRE_X_POLICE"))
             Ch.ChartAreas(IndexChart).AxisX.TitleForeColor = GetColor(IsNull(.Item("TITRE_X_POLICE_COULEUR"), ""), Color.Black)
             Ch.ChartAreas(IndexChart).AxisX.Interval = 1
-            TitleY = IsNull(.Item("TITRE_Y"), "")
+            Ch.ChartAreas(IndexChart).AxisY.Title = IsNull(.Item("TITRE_Y"), "")
             If IsDBNull(.Item("TITRE_Y_POLICE")) Then .Item("TITRE_Y_POLICE") = "[Font: Name=Arial, Size=14]"
             Ch.ChartAreas(IndexChart).AxisY.TitleFont = GetFontFromString(.Item("TITRE_Y_POLICE"))
             Ch.ChartAreas(IndexChart).AxisY.TitleForeColor = GetColor(IsNull(.Item("TITRE_Y_POLICE_COULEUR"), ""), Color.Black)
@@ -116,7 +114,7 @@ Public Class PolyGraph
                 Return ChartColorPalette.SemiTransparent
             Case "Berry"
                 Return ChartColorPalette.Berry
-            Case "Cholcolate"
+            Case "Chocolate"
                 Return ChartColorPalette.Chocolate
             Case "Fire"
                 Return ChartColorPalette.Fire
@@ -158,7 +156,7 @@ Public Class PolyGraph
                     Select Case Serie.ChartType
                         ' For these types the title is moved to the top left.
                         Case SeriesChartType.Bubble, SeriesChartType.Pie, SeriesChartType.Pyramid, SeriesChartType.Radar
-                            Ch.Titles(ChartAreaIndex).Alignment = ContentAlignment.TopLeft
+                            Ch.Titles.First(Function(T) T.DockedToChartArea = ChartAreaIndex.ToString).Alignment = ContentAlignment.TopLeft
 
                     End Select
                 Catch ex As Exception
@@ -190,6 +188,7 @@ Public Class PolyGraph
 
     End Sub
     Private Sub Ch_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Ch.MouseDoubleClick
+        If Ch.Titles.Count = 0 Then Exit Sub
         Dim P As ElementPosition = Ch.Titles(0).Position
         If P.X <= e.X And P.X + P.Width >= e.X And P.Y <= e.Y And P.Y + P.Height >= e.Y Then
             MsgBox("")

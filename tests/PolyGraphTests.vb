@@ -68,9 +68,9 @@ Public Class PolyGraphTests
         G.RefreshGraph()
         Assert.Equal({2.0, 1.0}, G.Ch.Series(0).Points.Select(Function(p) p.YValue).ToArray)
         ' From tables, in a new area: the given data replaces the SQL's, points by position, a pie
-        ' moves its title to the left.
+        ' moves its title to the left, the axis titles go to the new area.
         Dim DtGraph As DataTable = TablesDefinition.GetGraph, DtSeries As DataTable = TablesDefinition.GetGraphSeries
-        DtGraph.Rows.Add("SELECT 1 AS X, 1 AS Y", "Pie", "Part")
+        DtGraph.Rows.Add("SELECT 1 AS X, 1 AS Y", "Pie", "Part", Nothing, Nothing, "Lettres", Nothing, Nothing, "Nombre")
         DtSeries.Rows.Add("X", "Y")
         Dim Data As New DataTable
         Data.Columns.Add("X")
@@ -82,5 +82,10 @@ Public Class PolyGraphTests
         Assert.Equal({"NB|0|2", "Y|1|2"}, G.Ch.Series.Select(Function(s) s.Name & "|" & s.ChartArea & "|" & s.Points.Count).ToArray)
         Assert.Equal({"", ""}, G.Ch.Series(1).Points.Select(Function(p) p.AxisLabel).ToArray)
         Assert.Equal(ContentAlignment.TopLeft, G.Ch.Titles(1).Alignment)
+        Assert.Equal({"|", "Lettres|Nombre"}, G.Ch.ChartAreas.Select(Function(a) a.AxisX.Title & "|" & a.AxisY.Title).ToArray)
+        ' Refreshing reloads the stored definition into the last area.
+        G.RefreshGraph()
+        Assert.Equal({"NB|1|2"}, G.Ch.Series.Select(Function(s) s.Name & "|" & s.ChartArea & "|" & s.Points.Count).ToArray)
+        Assert.Equal("Comptes", G.Title)
     End Sub
 End Class
