@@ -7,9 +7,9 @@ Public Class PolyPrint
     Friend Pold As PolyData
 
     Public Sub ExecReport(ByVal Filename As String, ByVal DrP As DataRow, ByVal DtLink As DataTable)
+        Dim Rp As ReportDocument = Nothing
         Try
             ' =========================Charge le rapport =========================
-            Dim Rp As ReportDocument
             Rp = GetReport(Filename)
             '========================= Nom du document à éditer =================
             Dim sFilename As String
@@ -57,6 +57,10 @@ Public Class PolyPrint
             Rp = Nothing
         Catch ex As Exception
             GlobalFunctions.WriteErrorInEventLog(Pold, ex.Message)
+            If Not Rp Is Nothing Then
+                Rp.Close()
+                Rp.Dispose()
+            End If
         End Try
     End Sub
 
@@ -143,6 +147,7 @@ Public Class PolyPrint
 
         For Each DrLink As DataRow In DtLink.Rows
             PF = Nothing
+            i = 0
             Do
                 i += 1
                 Try
@@ -210,7 +215,7 @@ Public Class PolyPrint
                     End Select
                     PF.ApplyCurrentValues(Pvs)
                 Catch ex As Exception
-                    Exit Sub
+                    GlobalFunctions.WriteErrorInEventLog(Pold, ex.Message)
                 End Try
             End If
         Next
@@ -325,6 +330,8 @@ Public Class PolyPrint
             Rp = Nothing
             Return "Ok:" & SQL
         Catch ex As Exception
+            Rp.Close()
+            Rp.Dispose()
             Return "Er:" & ex.Message
         End Try
 
