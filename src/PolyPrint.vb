@@ -75,7 +75,7 @@ Public Class PolyPrint
             Try
                 Dim Blb() As Byte = CType(Drp!PRINTER_SETTINGS, Byte())
                 Dim MS As New System.IO.MemoryStream(Blb)
-                Dim BF As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+                Dim BF As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter() With {.Binder = New PolyPrinterSettingBinder}
                 Dim PS As PolyPrinterSetting = CType(BF.Deserialize(MS), PolyPrinterSetting)
                 PSettings = PS.GetPrinterSettings
                 Dim Pm As PageMargins = Rp.PrintOptions.PageMargins

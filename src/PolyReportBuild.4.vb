@@ -332,7 +332,7 @@ Partial Public Class PolyReportBuild
         ElseIf Elt.Name = "group" Then
             Return Elt.GetAttribute("fieldname")
         Else
-            Return GetGroupByXmlElement(Elt.ParentNode)
+            Return GetGroupByXmlElement(TryCast(Elt.ParentNode, XmlElement))
 
         End If
     End Function

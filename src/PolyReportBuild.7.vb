@@ -197,7 +197,7 @@ Partial Public Class PolyReportBuild
                     If ColumnIsNumeric(co) Then
                         ' An empty numeric value becomes 0 to match ISNULL(...,0). For example,
                         ' Qty = 5 gives "ISNULL([Qty],0)=5".
-                        SCondition &= "ISNULL([" & Elt.GetAttribute("fieldname") & "],0)=" & If(value = "", "0", value) & " AND "
+                        SCondition &= "ISNULL([" & Elt.GetAttribute("fieldname") & "],0)=" & If(value = "", "0", value.Replace(",", ".")) & " AND "
                     Else
                         SCondition &= "ISNULL([" & Elt.GetAttribute("fieldname") & "],'')='" & Dr(Elt.GetAttribute("fieldname")).ToString.Replace("'", "''") & "' AND "
                     End If

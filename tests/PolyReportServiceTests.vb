@@ -108,6 +108,6 @@ Public Class PolyReportServiceTests
         Assert.Equal({6, 6}, {At("Ligne 30")("PAGE"), At("Fin Sud")("PAGE")})
         Assert.Equal(CDec(At("Ligne 30")("Y")) + CInt(5 * S._Zoom), CDec(At("Fin Sud")("Y")), 2)
         Dim Sum = S.Dt.Select().Last(Function(r) CType(r("ELT"), XmlElement).InnerText = "=sum({TAUX})")
-        Assert.Equal({"6", "18"}, {Sum("PAGE").ToString, Decimal.Parse(Sum("VALUE"), New Globalization.CultureInfo("fr-FR")).ToString})
+        Assert.Equal({"6", "18,00"}, {Sum("PAGE").ToString, Sum("VALUE").ToString})
     End Sub
 End Class

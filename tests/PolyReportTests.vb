@@ -98,6 +98,15 @@ Public Class PolyReportTests
         Assert.Equal("Page 3/3|Alpha|157.50|11.25|1|14|14", Pages(2))
         Assert.EndsWith("|382.50|38.25|21|30|10", Pages(4))
         Assert.Equal("", Page(P, 6))
+        ' A group on decimals, under a culture that writes them with a comma.
+        Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+            P = Render("GRP-DEC", "<group fieldname=""MONTANT""><headers/>" & D(8, C(0, 50, "{ARTICLE}")) & "<footers><footer height=""8"">" & C(0, 30, "=count({QTE})") & "</footer></footers></group>", "QTE IN (1, 3)")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
+        Assert.Equal("Art1|1,00|Art3|1,00", Page(P, 1))
     End Sub
 
     <Fact>
@@ -138,6 +147,9 @@ Public Class PolyReportTests
         Assert.Equal("Art1|Art2|Art3|Art4", Page(P, 1))
         Assert.Equal(Row(P, "Art1")("Y"), Row(P, "Art3")("Y"))
         Assert.Equal(120 * P.ImpZoom, CDec(Row(P, "Art3")("X") - Row(P, "Art1")("X")), 3)
+        ' A chart outside any group shows all the rows.
+        P = Render("CHART", D(50, "<chart left=""0"" top=""0"" width=""100"" height=""50"">¶Bar¶Ventes¥ARTICLE¶MONTANT¶true¦</chart>"), "QTE = 1")
+        Assert.Equal("System.Drawing.Bitmap", Page(P, 1))
         Layout("SUBL", D(10, C(0, 50, "{ARTICLE}")))
         Dim Png As String = Path.Combine(H.Folder, "logo.png")
         Using B As New Bitmap(40, 20)
