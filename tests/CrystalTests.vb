@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' J7 and J16: Crystal reports through the engine stand-in, whose report files are text
+''' Crystal reports through the engine stand-in, whose report files are text
 ''' definitions and whose exports and prints are those lines with the values applied.
 ''' </summary>
 <Collection("Hosts")>

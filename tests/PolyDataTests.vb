@@ -1,5 +1,5 @@
 ''' <summary>
-''' J17: PolyData against the SQL Server stand-in, as the program joins it.
+''' PolyData against the SQL Server stand-in, as the program joins it.
 ''' </summary>
 <Collection("Hosts")>
 Public Class PolyDataTests

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J15: the PolyGraph chart control, loaded from a definition string or from tables, with its SQL
+''' The PolyGraph chart control, loaded from a definition string or from tables, with its SQL
 ''' or given data, refreshed, and printed from its menu.
 ''' </summary>
 <Collection("Hosts")>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' J13: a host editing a report's layout through the public members of PolyReportBuild, the
+''' A host editing a report's layout through the public members of PolyReportBuild, the
 ''' control built as Actions.LoadPolyReport builds it, elements marked selected = "true".
 ''' </summary>
 <Collection("Hosts")>

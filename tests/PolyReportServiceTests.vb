@@ -1,5 +1,5 @@
 ''' <summary>
-''' J14: PolyReportService, the service renderer of another version: a report of POLYREPORT laid
+''' PolyReportService, the service renderer of another version: a report of POLYREPORT laid
 ''' out on pages, printed to a file, to a printer, and mailed.
 ''' </summary>
 <Collection("Hosts")>

@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' J8, J11, J12: PolyReportBuild renders POLYREPORT layouts over the database (rows of Dt read
+''' PolyReportBuild renders POLYREPORT layouts over the database (rows of Dt read
 ''' back), prints them and shows them; Actions drives its outputs.
 ''' </summary>
 <Collection("Hosts")>
@@ -62,19 +62,19 @@ Public Class PolyReportTests
 
     <Fact>
     Public Sub PolyReportMessageExportsPdf()
-        Layout("J8", PageHeader & "<group fieldname=""CLIENT"" linefeed=""after"">" &
+        Layout("EXPORT", PageHeader & "<group fieldname=""CLIENT"" linefeed=""after"">" &
                "<headers><header height=""10"">" & C(0, 50, "{CLIENT}") & "</header></headers>" & D(8, C(0, 50, "{ARTICLE}")) & "</group>")
-        Dim F As String = Path.Combine(H.Folder, "j8", "j8.pdf")
-        H.Message("POLYREPORT:" & Params("J8", "QTE IN (1, 2, 21)", "", "", "Export PDF", "", "", "INSERT INTO SYS_PARAMETRE VALUES ('J8', 'trace')", "", "", "", "", "", F.Replace("/", "\")))
+        Dim F As String = Path.Combine(H.Folder, "export", "export.pdf")
+        H.Message("POLYREPORT:" & Params("EXPORT", "QTE IN (1, 2, 21)", "", "", "Export PDF", "", "", "INSERT INTO SYS_PARAMETRE VALUES ('EXPORT', 'trace')", "", "", "", "", "", F.Replace("/", "\")))
         H.Db.ScrutMessage()
         Assert.Contains("Page 1/2 Alpha Art1 Art2 Page 2/2 Beta Art21", Text(F))
-        Assert.Equal("trace", H.Pold.GetParameter("J8"))
+        Assert.Equal("trace", H.Pold.GetParameter("EXPORT"))
     End Sub
 
     <Fact>
     Public Sub ControlPaintsCurrentPage()
-        Layout("J12", D(25, C(0, 50, "{ARTICLE}", "backcolor=""Yellow""") & "<cell left=""60"" top=""0"" width=""20"" height=""20"" qrcode=""true"">{ARTICLE}</cell>"))
-        Using F As New Windows.Forms.Form, P As New PolyReportBuild("J12", "QTE <= 3", H.Pold)
+        Layout("SCREEN", D(25, C(0, 50, "{ARTICLE}", "backcolor=""Yellow""") & "<cell left=""60"" top=""0"" width=""20"" height=""20"" qrcode=""true"">{ARTICLE}</cell>"))
+        Using F As New Windows.Forms.Form, P As New PolyReportBuild("SCREEN", "QTE <= 3", H.Pold)
             F.Controls.Add(P)
             F.Show()
             Using B As New Bitmap(P.Width, P.Height)

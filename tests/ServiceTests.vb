@@ -1,5 +1,5 @@
 ''' <summary>
-''' J1 to J6, J9, J10: the service jobs, driven by rows written into the database, as MiriNix.exe
+''' The service jobs, driven by rows written into the database, as MiriNix.exe
 ''' handles them (DatabaseConnect, Actions).
 ''' </summary>
 <Collection("Hosts")>
