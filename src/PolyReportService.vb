@@ -237,7 +237,6 @@ ListeImp:
 
         If PrMain Is Nothing Then Exit Sub
         'Chargement des données du report principal.
-        Dim T As DateTime = Date.Now
         PrMain.LoadData(_Filter)
         If PrMain.Datas Is Nothing Then Exit Sub
 
@@ -432,7 +431,7 @@ ListeImp:
 
             If IsNull(Dr("VALUE"), "").ToString.StartsWith("=") Then
 
-                Dim fieldname As String = CType(Dr("ELT"), Xml.XmlElement).GetAttribute("format")
+                Dim Format As String = CType(Dr("ELT"), Xml.XmlElement).GetAttribute("format")
                 Dim Op As String = Dr("VALUE").ToString.Substring(1, Dr("VALUE").IndexOf("(") - 1).ToLower
                 Dim Col As String = Dr("VALUE").ToString.Substring(6)
                 Col = Col.Substring(0, Col.IndexOf("}"))
@@ -461,8 +460,8 @@ ListeImp:
                     Result = 0
                 End If
 
-                If fieldname = "" Then fieldname = GetStandardFormatDecimal(Dr("DR").Table, Field)
-                Dr("VALUE") = Result.ToString(fieldname)
+                If Format = "" Then Format = GetStandardFormatDecimal(Dr("DR").Table, Field)
+                Dr("VALUE") = Result.ToString(Format)
                 If PrMain.ZeroNoVisible Or Pr.ZeroNoVisible Or GetAttribute(Dr("ELT"), "zeronovisible", False) = "true" Then
                     If Result = 0 Then
                         Dr("VALUE") = ""
@@ -716,7 +715,7 @@ ListeImp:
             If [Image] Is Nothing Then
 
                 Data = ReplaceAccodanceReport(Elt, Data, PR, True, False, False)
-                If ValueIsDouble(Elt, Data.ToString) Then BaseValueDouble = Data : Data = ""
+                If ValueIsDouble(Elt, Data) Then BaseValueDouble = Data : Data = ""
 
                 If Data = "" Then
                     If InitSz Then LoadInDt(Elt, R, Plan, "", PR)
@@ -763,7 +762,7 @@ ListeImp:
 
                     Sz = If(InitSz, New SizeF(R.Width, R.Height), Grph.MeasureString(Data, GetFont(Elt, PR, Data, New SizeF(R.Width, R.Height)), R.Width, StringFormat))
                     If Sz.Height > R.Height Then
-                        If Data.StartsWith("=") Or (Not Data.Contains(Chr(13) & Chr(10)) And Not Data.Contains(Chr(10)) And Not Data.Contains(Chr(13))) Then
+                        If Data.StartsWith("=") Or (Not Data.Contains(vbCrLf) And Not Data.Contains(vbLf) And Not Data.Contains(vbCr)) Then
                             DtWait.Rows.Add(Elt, "", PR, DecalX, Data, R, R, Data, InitSz)
                             GetCellRectPrint = Nothing
                             Exit Function
@@ -794,13 +793,13 @@ ListeImp:
                         GetCellRectPrint = Nothing
                         Exit Function
                     Else
-                        If Infos.Split(CType("¥", Char))(0) > 0 And Not InitSz Then
-                            Dim Infos2 As String = RTBP.PrintRTF(Infos.Split(CType("¥", Char))(3), Grph, New RectangleF(R.Left, R.Top, R.Width, 999999), True)
-                            DtWait.Rows.Add(Elt, Infos.Split(CType("¥", Char))(2), PR, DecalX, Infos.Split(CType("¥", Char))(3), R, New RectangleF(R.Left, R.Top, R.Width, Infos2.Split(CType("¥", Char))(1)), Data, InitSz)
+                        If Infos.Split("¥"c)(0) > 0 And Not InitSz Then
+                            Dim Infos2 As String = RTBP.PrintRTF(Infos.Split("¥"c)(3), Grph, New RectangleF(R.Left, R.Top, R.Width, 999999), True)
+                            DtWait.Rows.Add(Elt, Infos.Split("¥"c)(2), PR, DecalX, Infos.Split("¥"c)(3), R, New RectangleF(R.Left, R.Top, R.Width, Infos2.Split("¥"c)(1)), Data, InitSz)
                             GetCellRectPrint = Nothing
                             Exit Function
                         Else
-                            If Not InitSz Then R.Height = Infos.Split(CType("¥", Char))(1)
+                            If Not InitSz Then R.Height = Infos.Split("¥"c)(1)
                         End If
                     End If
                 End If
@@ -892,17 +891,17 @@ ListeImp:
                     R = New Rectangle(R.Left, _y, R.Width, _HDispo - _y)
                     Dim Infos3 As String = RTBP.PrintRTF(dr("VALUE2"), Grph, R, True)
                     If Infos3 <> "" Then
-                        If Infos3.Split(CType("¥", Char))(0) > 0 Then
-                            Dim Infos2 As String = RTBP.PrintRTF(Infos3.Split(CType("¥", Char))(3), Grph, New RectangleF(R.Left, R.Top, R.Width, 999999), True)
+                        If Infos3.Split("¥"c)(0) > 0 Then
+                            Dim Infos2 As String = RTBP.PrintRTF(Infos3.Split("¥"c)(3), Grph, New RectangleF(R.Left, R.Top, R.Width, 999999), True)
                             If Infos2 <> "" Then
-                                dr("VALUE") = Infos3.Split(CType("¥", Char))(2)
-                                dr("VALUE2") = Infos3.Split(CType("¥", Char))(3)
+                                dr("VALUE") = Infos3.Split("¥"c)(2)
+                                dr("VALUE2") = Infos3.Split("¥"c)(3)
                                 dr("RVALUE") = R
-                                dr("RVALUE2") = New RectangleF(R.Left, R.Top, R.Width, Infos2.Split(CType("¥", Char))(1))
+                                dr("RVALUE2") = New RectangleF(R.Left, R.Top, R.Width, Infos2.Split("¥"c)(1))
                                 LoadInDt(Elt, R, GetAttribute(Elt, "plan", True), dr("VALUE"), Pr)
                             End If
                         Else
-                            R = New Rectangle(R.Left, R.Top, R.Width, Infos3.Split(CType("¥", Char))(1))
+                            R = New Rectangle(R.Left, R.Top, R.Width, Infos3.Split("¥"c)(1))
                             LoadInDt(Elt, R, GetAttribute(Elt, "plan", True), dr("VALUE2"), Pr)
                             DtWait.Rows.RemoveAt(i)
                             If R.Height > YMin Then YMin = R.Height
@@ -976,7 +975,7 @@ ListeImp:
                     If s = "" Then
                         R = Nothing
                     Else
-                        R = New RectangleF(R.Left, R.Top, R.Width, s.Split(CType("¥", Char))(1))
+                        R = New RectangleF(R.Left, R.Top, R.Width, s.Split("¥"c)(1))
                     End If
                 Else
                     If dr("FIXE") Then
@@ -1185,7 +1184,7 @@ ListeImp:
             OnRepeatGroup = True
             For Each R As RepeatGroup In Lrg
                 Dim G As PolyReportGroup = R.Gr
-                If G.RepeatOnEachPage And G.CurrentValue.ToString = R.Pr.DrPrint(G.FieldName).ToString Then
+                If G.RepeatOnEachPage And G.CurrentValue = R.Pr.DrPrint(G.FieldName).ToString Then
                     For Each S As Xml.XmlElement In R.Elt.SelectNodes("headers/header")
                         LoadSection(S, R.Pr)
                     Next S
@@ -1257,11 +1256,9 @@ ListeImp:
         If H <= 0 Then Exit Sub
 
         Dim Elt As Xml.XmlElement
-        Dim Text As String
         For Each Dr As DataRow In Dt.Select("PAGE = " & _CurrentPage.ToString & " AND PRINT_BOTTOM  = 1")
             Elt = Dr("ELT")
-            Text = Elt.Name
-            Select Case Text
+            Select Case Elt.Name
                 Case "line", "rectangle"
                     If Elt.GetAttribute("endsection") = "" Then
                         Dr("Y") += H
@@ -1444,9 +1441,9 @@ ListeImp:
                     Try
                         Value2 = PR.FilterParams(CDbl(Field.Substring(7)) - 1)
                         If Value2.ToLower.StartsWith("{dates") Then
-                            Value2 = Value2.Split(CType("Ð", Char))(1).Replace(";", " au ")
+                            Value2 = Value2.Split("Ð"c)(1).Replace(";", " au ")
                         Else
-                            Value2 = Value2.Split(CType("Ð", Char))(1)
+                            Value2 = Value2.Split("Ð"c)(1)
                         End If
                     Catch
                         Value2 = ""
@@ -1481,7 +1478,7 @@ ListeImp:
 
             If Not Field = Value2 Then
                 If Value.StartsWith("{\rtf1") Then
-                    Value = Value.Replace("\{" & Field & If(FormatExist, ";" & Format, "") & "\}", If(Value2 = "", "", If(IsNumeric(Value2(0)), " ", "")) & IsNull(Value2, "").ToString.Replace(Chr(13) & Chr(10), "\par ").Replace(Chr(10), "\par ").Replace(Chr(13), "\par "))
+                    Value = Value.Replace("\{" & Field & If(FormatExist, ";" & Format, "") & "\}", If(Value2 = "", "", If(IsNumeric(Value2(0)), " ", "")) & IsNull(Value2, "").ToString.Replace(vbCrLf, "\par ").Replace(vbLf, "\par ").Replace(vbCr, "\par "))
                 Else
                     If ReplaceApostrophe Then
                         Value2 = Value2.Replace("'", "''")
@@ -1597,7 +1594,6 @@ ListeImp:
         If CopyTo = "" Then Exit Sub
 
         Try
-            CopyTo = CopyTo
             Dim DirectoryCopyTo As String = CopyTo.Substring(0, CopyTo.LastIndexOf("\"))
             If Not Directory.Exists(DirectoryCopyTo) Then
                 Directory.CreateDirectory(DirectoryCopyTo)
@@ -1750,7 +1746,6 @@ ListeImp:
 
     Private Function GetCellRect(ByVal Elt As Xml.XmlElement, ByVal Pr As PolyReport) As RectangleF
 
-        Dim R As RectangleF
         Dim x As Decimal = (GetAttribute(Elt, "left", True) + If(Pr Is Nothing, 0, Pr.Left))
         Dim y As Decimal = GetAttribute(Elt, "top", True)
         Dim w As Decimal = GetAttribute(Elt, "width", True)
@@ -1763,9 +1758,7 @@ ListeImp:
 
         'Ajuste la taille du rectangle avec la taille du controle
 
-        R = New RectangleF(_mgleft + x, _y + y, w, h)
-
-        Return R
+        Return New RectangleF(_mgleft + x, _y + y, w, h)
 
     End Function
 
@@ -1792,18 +1785,18 @@ ListeImp:
 
             Case "cell"
                 FFamily = If(Elt.GetAttribute("font-family") = "", _Ft.FontFamily.Name, Elt.GetAttribute("font-family"))
-                FSize = If(Elt.GetAttribute("font-size") <> "" And IsNumeric(Elt.GetAttribute("font-size").ToString.Replace("*", "")), Elt.GetAttribute("font-size").ToString.Replace("*", ""), _Ft.Size)
-                bold = If(Elt.GetAttribute("font-weight").ToString.ToLower = "bold", 1, 0)
-                italic = If(Elt.GetAttribute("font-style").ToString.ToLower = "italic", 2, 0)
-                underline = If(Elt.GetAttribute("text-decoration").ToString.ToLower = "underline", 4, 0)
+                FSize = If(Elt.GetAttribute("font-size") <> "" And IsNumeric(Elt.GetAttribute("font-size").Replace("*", "")), Elt.GetAttribute("font-size").Replace("*", ""), _Ft.Size)
+                bold = If(Elt.GetAttribute("font-weight").ToLower = "bold", 1, 0)
+                italic = If(Elt.GetAttribute("font-style").ToLower = "italic", 2, 0)
+                underline = If(Elt.GetAttribute("text-decoration").ToLower = "underline", 4, 0)
 
                 If Not Pr.Datas Is Nothing Then
                     If Pr.Datas.Columns.Contains("__Font__" & GetFieldName(Elt)) Or Pr.Datas.Columns.Contains("__Font__All") Then
                         Dim S() As String = Nothing
                         If Pr.Datas.Columns.Contains("__Font__" & GetFieldName(Elt)) Then
-                            S = IsNull(Pr.DrPrint("__Font__" & GetFieldName(Elt)), "").ToString.Replace(";", ",").Split(CType(",", Char))
+                            S = IsNull(Pr.DrPrint("__Font__" & GetFieldName(Elt)), "").ToString.Replace(";", ",").Split(","c)
                         ElseIf Pr.Datas.Columns.Contains("__Font__All") Then
-                            S = IsNull(Pr.DrPrint("__Font__All"), "").ToString.Replace(";", ",").Split(CType(",", Char))
+                            S = IsNull(Pr.DrPrint("__Font__All"), "").ToString.Replace(";", ",").Split(","c)
                         End If
 
                         If Not S Is Nothing Then
@@ -1829,7 +1822,7 @@ ListeImp:
 
         End Select
 
-        Return GetFont(FFamily, FSize, If(bold = 0, False, True), If(italic = 0, False, True), If(underline = 0, False, True), Value, If(MagicFont, Sz, Nothing))
+        Return GetFont(FFamily, FSize, bold <> 0, italic <> 0, underline <> 0, Value, If(MagicFont, Sz, Nothing))
 
     End Function
 
@@ -1962,7 +1955,7 @@ ListeImp:
             Dim Img As Bitmap = Nothing
 
             If IsNumeric(Elt.InnerXml.Substring(0, 2)) Then
-                Img = GetImageFromBytes(GetBytesFromBytesString(Elt.InnerXml.ToString))
+                Img = GetImageFromBytes(GetBytesFromBytesString(Elt.InnerXml))
             Else
                 Dim ColumnName As String = Elt.InnerXml.Replace("{", "").Replace("}", "")
                 If Pr.DrPrint.Table.Columns.Contains(ColumnName) Then
@@ -2020,14 +2013,13 @@ ListeImp:
 
             Dim PF As New PolyGraph With {.Pold = _Pold}
             PF.Size = New Size(w, h)
-            Dim p As PolyGraph = PF
 
             Dim dtGraph, dtGraphSerie As DataTable
             dtGraph = PolyReportTableDefinition.GetPolyReportPropertyCell()
 
             dtGraphSerie = TablesDefinition.GetGraphSeries()
 
-            Dim S As String() = Elt.InnerXml.ToString.Split(CType("¥", Char))
+            Dim S As String() = Elt.InnerXml.Split("¥"c)
             If S.Length < 2 Then Exit Function
 
             LoadDatatableWithStringValue(dtGraph, S(0), "¦", "¶")
@@ -2044,10 +2036,10 @@ ListeImp:
                 Next D
             End If
 
-            p.LoadData(dtGraph, dtGraphSerie, False, Drs)
+            PF.LoadData(dtGraph, dtGraphSerie, False, Drs)
 
             Dim M As New MemoryStream
-            p.Ch.SaveImage(M, ChartImageFormat.Png)
+            PF.Ch.SaveImage(M, ChartImageFormat.Png)
 
             Return New Bitmap(M)
         Catch ex As Exception
@@ -2073,7 +2065,6 @@ ListeImp:
 
         Dim Elt As Xml.XmlElement
         Dim r As RectangleF
-        Dim v() As String
         Dim rv As Object
 
         For Each Dr As DataRow In Dt.Select("PAGE = " & _CurrentPage.ToString, "PLAN DESC, Y, X")
@@ -2136,7 +2127,6 @@ SuiteCell:
                         End If
 
                         PaintBorder(Dr, g, Rot)
-                        Exit Select
 
                     Case "image"
 
@@ -2151,7 +2141,6 @@ SuiteCell:
                         End Try
 
                         PaintBorder(Dr, g, Rot)
-                        Exit Select
 
                     Case "chart"
 
@@ -2160,7 +2149,6 @@ SuiteCell:
                         g.ResetTransform()
 
                         PaintBorder(Dr, g, Rot)
-                        Exit Select
 
 
                     Case "line", "rectangle", "subreport"
@@ -2174,8 +2162,6 @@ SuiteCell:
 
                             PaintBorder(Dr, g, Rot)
                         End If
-
-                        Exit Select
 
                 End Select
 
@@ -2202,7 +2188,7 @@ SuiteCell:
 
             Case "ellipse"
 
-                Dim L() As String = GetAttribute(dr("ELT"), "border-left", False).Split(CType(";", Char))
+                Dim L() As String = GetAttribute(dr("ELT"), "border-left", False).Split(";"c)
 
                 If L.Length = 3 Then
                     If L(0).ToLower <> "none" Then
@@ -2241,7 +2227,7 @@ SuiteCell:
 
         If Prop = "" Then Exit Sub
 
-        Dim S() As String = Prop.Split(CType(";", Char))
+        Dim S() As String = Prop.Split(";"c)
 
         If S.Length = 3 Then
             If S(0).ToLower <> "none" Then
