@@ -23,12 +23,10 @@ Partial Public Class PolyReportBuild
             Return Nothing
         End If
 
-        Dim hauteurElt As Decimal = r.Height
-
-        Dim Autoheight As Boolean = Elt.GetAttribute("qrcode") = "true" Or Elt.GetAttribute("fixedsize") = "true" _
+        Dim FixedHeight As Boolean = Elt.GetAttribute("qrcode") = "true" Or Elt.GetAttribute("fixedsize") = "true" _
             Or Elt.GetAttribute("font-size").Contains("*") Or Elt.Name = "chart"
         Dim Value As String
-        Dim indtd As String
+        Dim FieldName As String
 
         If {"line", "rectangle", "subreport"}.Contains(Elt.Name) Then
             Dim pt1 As New PointF(DecalX + GetAttribute(Elt, "left", True) * _Zoom, _y + GetAttribute(Elt, "top", True) * _Zoom)
@@ -47,25 +45,25 @@ Partial Public Class PolyReportBuild
         End If
         Value = If(DefaultValue = Nothing, Elt.InnerXml, DefaultValue)
         Dim Image As Bitmap = Nothing
-        If Value.StartsWith("=") Then Autoheight = True
+        If Value.StartsWith("=") Then FixedHeight = True
 
         ' Only a plain "{NAME}" value gives a column name: "{PRICE}" gives "PRICE". RTF text,
         ' which also starts with a brace, gives "".
-        If (Not (Value.StartsWith("{") And Value.EndsWith("}"))) Or Value.StartsWith("{\rtf1") Then indtd = "" Else indtd = Value.Substring(1, Value.Length - 2)
+        If (Not (Value.StartsWith("{") And Value.EndsWith("}"))) Or Value.StartsWith("{\rtf1") Then FieldName = "" Else FieldName = Value.Substring(1, Value.Length - 2)
 
-        If PR.DrPrint.Table.Columns.Contains(indtd) Then
-            If PR.DrPrint.Table.Columns(indtd).DataType Is GetType(Byte()) And Not IsDBNull(PR.DrPrint(indtd)) Then Image = GetImageFromBytes(PR.DrPrint(indtd))
-            ' Numeric columns always get a font size ending in "*" and auto height. The current
+        If PR.DrPrint.Table.Columns.Contains(FieldName) Then
+            If PR.DrPrint.Table.Columns(FieldName).DataType Is GetType(Byte()) And Not IsDBNull(PR.DrPrint(FieldName)) Then Image = GetImageFromBytes(PR.DrPrint(FieldName))
+            ' Numeric columns always get a font size ending in "*" and a fixed height. The current
             ' font size is used when none is set.
-            If ColumnIsNumeric(PR.DrPrint.Table.Columns(indtd)) Then
+            If ColumnIsNumeric(PR.DrPrint.Table.Columns(FieldName)) Then
                 If Elt.GetAttribute("font-size") = "" Then Elt.SetAttribute("font-size", CStr(_Ft.Size))
                 If Not Elt.GetAttribute("font-size").EndsWith("*") Then Elt.SetAttribute("font-size", Elt.GetAttribute("font-size") & "*")
-                Autoheight = True
+                FixedHeight = True
             End If
         End If
 
-        ' A fixed-height element may take the rest of the space, down to HDispo.
-        If Not Autoheight Then r.Height = HDispo - _y
+        ' An element without a fixed height may take the rest of the space, down to HDispo.
+        If Not FixedHeight Then r.Height = HDispo - _y
 
         If Elt.Name = "image" Then Image = GetImageFromElement(Elt, PR)
         If Elt.Name = "chart" Then Image = GetChart(PR, Elt, r.Width, r.Height)
@@ -73,7 +71,7 @@ Partial Public Class PolyReportBuild
         If Image Is Nothing Then
             ' For text the height is left practically unbounded so measuring is not clipped. The
             ' real height is set after measuring.
-            If Not Autoheight Then r.Height = 1000000000 - _y
+            If Not FixedHeight Then r.Height = 1000000000 - _y
 
             Value = ReplaceAccodanceReport21(Elt, Value, PR, PR.DrPrint, True, False)
 
@@ -81,19 +79,19 @@ Partial Public Class PolyReportBuild
 
             ' BaseValueDouble is shared state. It must be set before the LoadInDt21 call for an
             ' empty value and cleared before the later one, or a stale value lands in VALUE_BASE.
-            If ValueIsDouble(Elt, Value.ToString) Then
+            If ValueIsDouble(Elt, Value) Then
                 BaseValueDouble = Value
                 Value = ""
             End If
 
             If Value = "" Then
-                If Autoheight And CType(Elt.ParentNode, XmlElement).GetAttribute("deleteemptysection") <> "true" Then LoadInDt21(Elt, r, Plan, "", PR)
+                If FixedHeight And CType(Elt.ParentNode, XmlElement).GetAttribute("deleteemptysection") <> "true" Then LoadInDt21(Elt, r, Plan, "", PR)
                 Return Nothing
             End If
             BaseValueDouble = ""
-            If ColumnIsNumeric(PR.DrPrint.Table.Columns(indtd)) Then
+            If ColumnIsNumeric(PR.DrPrint.Table.Columns(FieldName)) Then
                 If (PR.ZeroNoVisible Or GetAttribute(Elt, "zeronovisible") = "true") Then
-                    If PR.DrPrint(indtd) = 0 Then Return Nothing
+                    If PR.DrPrint(FieldName) = 0 Then Return Nothing
                 End If
             End If
 
@@ -108,13 +106,13 @@ Partial Public Class PolyReportBuild
                 End If
 
                 Dim sf As New StringFormat(StringFormatFlags.LineLimit)
-                Dim s As SizeF = If(Autoheight, New SizeF(r.Width, r.Height), GetSizeString(Value, GetFont(Elt, PR, Value, New SizeF(r.Width, r.Height)), r.Width, sf))
+                Dim s As SizeF = If(FixedHeight, New SizeF(r.Width, r.Height), GetSizeString(Value, GetFont(Elt, PR, Value, New SizeF(r.Width, r.Height)), r.Width, sf))
                 sf.Dispose()
                 ' Formulas and single-line text that do not fit are deferred to DtWait, not
                 ' placed. Multi-line text is turned into RTF with the requested alignment.
                 If s.Height > r.Height Then
                     If Value.StartsWith("=") Or (Not Value.Contains(vbCrLf) And Not Value.Contains(vbLf) And Not Value.Contains(vbCr)) Then
-                        DtWait.Rows.Add(Elt, "", PR, DecalX, Value, r, r, Value, Autoheight)
+                        DtWait.Rows.Add(Elt, "", PR, DecalX, Value, r, r, Value, FixedHeight)
                         Return Nothing
                     End If
                     RTB.Font = GetFont(Elt, PR, Value, s)
@@ -136,10 +134,10 @@ Partial Public Class PolyReportBuild
                 If Result = "" Then Return Nothing
                 ' The second "¥"-separated field of the result is the printed height. An empty
                 ' result drops the element.
-                If Not Autoheight Then r.Height = CSng(Result.Split("¥")(1))
+                If Not FixedHeight Then r.Height = CSng(Result.Split("¥")(1))
             End If
         Else
-            If Not Autoheight Then
+            If Not FixedHeight Then
 
                 Dim mw As Decimal = GetAttribute(Elt, "maxwidth", True) * _Zoom
                 Dim mh As Decimal = GetAttribute(Elt, "maxheight", True) * _Zoom
@@ -348,8 +346,7 @@ Partial Public Class PolyReportBuild
         width *= _Zoom
         Height *= _Zoom
 
-        Dim r As New RectangleF(MgLeft + x, _y + y, width, Height)
-        Return r
+        Return New RectangleF(MgLeft + x, _y + y, width, Height)
     End Function
 
 End Class

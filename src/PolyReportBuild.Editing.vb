@@ -25,12 +25,12 @@ Partial Public Class PolyReportBuild
                         eltcell.RemoveAttribute(Prop)
                     Else
                         If Prop = "bordercolor" Then
-                            SetForeColor(eltcell, "border-left", value.ToString)
-                            SetForeColor(eltcell, "border-top", value.ToString)
-                            SetForeColor(eltcell, "border-right", value.ToString)
-                            SetForeColor(eltcell, "border-bottom", value.ToString)
+                            SetForeColor(eltcell, "border-left", value)
+                            SetForeColor(eltcell, "border-top", value)
+                            SetForeColor(eltcell, "border-right", value)
+                            SetForeColor(eltcell, "border-bottom", value)
                         Else
-                            eltcell.SetAttribute(Prop, value.ToString)
+                            eltcell.SetAttribute(Prop, value)
                         End If
                     End If
                     ' Rich-text content is loaded into RTB, fully selected, changed and written
@@ -80,9 +80,9 @@ Partial Public Class PolyReportBuild
             ' Missing size falls back to CellDefaultFontSize, and any "*" is stripped before
             ' conversion.
             FontSize = If(Elt.GetAttribute("font-size") = "", CellDefaultFontSize, Elt.GetAttribute("font-size")).ToString.Replace("*", "")
-            FontBold = Elt.GetAttribute("font-weight").ToString.ToLower = "bold"
-            FontItalic = Elt.GetAttribute("font-style").ToString.ToLower = "italic"
-            FontUnderline = Elt.GetAttribute("text-decoration").ToString.ToLower = "underline"
+            FontBold = Elt.GetAttribute("font-weight").ToLower = "bold"
+            FontItalic = Elt.GetAttribute("font-style").ToLower = "italic"
+            FontUnderline = Elt.GetAttribute("text-decoration").ToLower = "underline"
         End If
 
         ' Bold, italic and underline toggle in the text being edited: the value passed in is
@@ -100,8 +100,7 @@ Partial Public Class PolyReportBuild
             Case "text-decoration" : RTB.SelectionFont = GetFont(FontFamily, FontSize, FontBold, FontItalic, Value)
             Case "forecolor" : RTB.SelectionColor = GetColor(Value, Color.Black)
             Case "backcolor"
-                Dim co As Color = GetColor(Value, Color.White)
-                RTB.SelectionBackColor = co
+                RTB.SelectionBackColor = GetColor(Value, Color.White)
             Case "text-align"
                 Select Case Value
                     Case "left" : RTB.SelectionAlignment = HorizontalAlignment.Left
@@ -132,7 +131,7 @@ Partial Public Class PolyReportBuild
         If _XmlAfterMassModification = "" Then Exit Sub
         ' The snapshot goes onto the undo stack only if the document changed since it was taken.
         If _XmlAfterMassModification <> Doc.OuterXml Then
-            _DoSave = True
+            DoSave = True
             _Undo.Push(_XmlAfterMassModification)
             RaiseEvent DoSaveEvent()
         End If
@@ -434,9 +433,8 @@ Partial Public Class PolyReportBuild
                         If RTB.SelectionFont.Bold Then Elt.SetAttribute("font-weight", "bold")
                         If RTB.SelectionFont.Italic Then Elt.SetAttribute("font-style", "italic")
                         If RTB.SelectionFont.Underline Then Elt.SetAttribute("text-decoration", "underline")
-                        ' -1 is the ARGB value of opaque white, so a white background is not
-                        ' written.
-                        If RTB.SelectionBackColor.ToArgb <> -1 Then Elt.SetAttribute("backcolor", RTB.SelectionBackColor.ToArgb)
+                        ' A white background is not written.
+                        If RTB.SelectionBackColor.ToArgb <> Color.White.ToArgb Then Elt.SetAttribute("backcolor", RTB.SelectionBackColor.ToArgb)
                         ' Left alignment is not written.
                         If RTB.SelectionAlignment = HorizontalAlignment.Center Then
                             Elt.SetAttribute("text-align", "center")

@@ -41,14 +41,14 @@ Partial Public Class PolyReportBuild
                 End If
 
                 FontFamilly = If(Elt.GetAttribute("font-family") = "", _Ft.FontFamily.Name, Elt.GetAttribute("font-family"))
-                If Elt.GetAttribute("font-size") <> "" And IsNumeric(Elt.GetAttribute("font-size").ToString.Replace("*", "")) Then
-                    FontSize = CDec(Elt.GetAttribute("font-size").ToString.Replace("*", ""))
+                If Elt.GetAttribute("font-size") <> "" And IsNumeric(Elt.GetAttribute("font-size").Replace("*", "")) Then
+                    FontSize = CDec(Elt.GetAttribute("font-size").Replace("*", ""))
                 Else
                     FontSize = _Ft.Size
                 End If
-                FontStyleBold = If(Elt.GetAttribute("font-weight").ToString.ToLower = "bold", FontStyle.Bold, 0)
-                FontStyleItalic = If(Elt.GetAttribute("font-style").ToString.ToLower = "italic", FontStyle.Italic, 0)
-                FontStyleUnderline = If(Elt.GetAttribute("text-decoration").ToString.ToLower = "underline", FontStyle.Underline, 0)
+                FontStyleBold = If(Elt.GetAttribute("font-weight").ToLower = "bold", FontStyle.Bold, 0)
+                FontStyleItalic = If(Elt.GetAttribute("font-style").ToLower = "italic", FontStyle.Italic, 0)
+                FontStyleUnderline = If(Elt.GetAttribute("text-decoration").ToLower = "underline", FontStyle.Underline, 0)
 
                 If Pr.Datas IsNot Nothing Then
                     If Pr.Datas.Columns.Contains("__Font__" & GetFieldName(Elt)) Or Pr.Datas.Columns.Contains("__Font__All") Then

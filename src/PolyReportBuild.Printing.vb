@@ -37,7 +37,7 @@ Partial Public Class PolyReportBuild
                     If kvp.Key Is Elt Then Img = kvp.Value : Exit For
                 Next
                 If Img Is Nothing Then
-                    Img = GetImageFromBytes(GetBytesFromBytesString(Elt.InnerXml.ToString()))
+                    Img = GetImageFromBytes(GetBytesFromBytesString(Elt.InnerXml))
                     ListImg.Add(Elt, Img)
                 End If
             Else
@@ -58,8 +58,7 @@ Partial Public Class PolyReportBuild
             ' If no image was found, Img is Nothing here, so this throws and the Catch returns
             ' Nothing.
             If Elt.GetAttribute("backcolor") <> "" Then
-                Dim backcolor As Color = GetColor(Elt.GetAttribute("backcolor"), Color.Black)
-                Img.MakeTransparent(backcolor)
+                Img.MakeTransparent(GetColor(Elt.GetAttribute("backcolor"), Color.Black))
             End If
             Return Img
         Catch ex As Exception
@@ -216,7 +215,7 @@ Partial Public Class PolyReportBuild
     Private Sub SetPrintY(Elt As XmlElement)
         If Elt Is Nothing Then Exit Sub
         ' The position is truncated to three decimals. For example, 12.34567 is stored as 12.345.
-        Elt.SetAttribute("printy", CDec(Math.Floor(_y * 1000) / 1000))
+        Elt.SetAttribute("printy", Math.Floor(_y * 1000) / 1000)
     End Sub
 
     ''' <summary>
@@ -458,7 +457,7 @@ Partial Public Class PolyReportBuild
         If CurrentPage < Dt.Rows(Dt.Rows.Count - 1)("PAGE") Then
             CurrentPage += 1
             ' A ToPage of 0 means there is no upper limit.
-            e.HasMorePages = If(CurrentPage <= If(PDoc.PrinterSettings.ToPage = 0, 999999, PDoc.PrinterSettings.ToPage), True, False)
+            e.HasMorePages = CurrentPage <= If(PDoc.PrinterSettings.ToPage = 0, 999999, PDoc.PrinterSettings.ToPage)
         Else
             e.HasMorePages = False
         End If

@@ -294,7 +294,7 @@ Partial Public Class PolyReportBuild
                         Value = RTB.Rtf
                     End If
                     ' Field 2 of the result replaces the value for the clipped height. Field 3 is
-                    ' laid out as a new row, which is appended last and read back at 291.
+                    ' laid out as a new row, which is appended last and read back below.
                     v = RTBP.PrintRTF21(Value, Nothing, New RectangleF(CSng(dr("X")), CSng(dr("Y")), CSng(dr("W")), CSng(LimitHDispo - dr("Y"))), True).Split("¥")
                     dr("VALUE") = v(2)
                     dr("H") = LimitHDispo - dr("Y")
@@ -450,7 +450,7 @@ Partial Public Class PolyReportBuild
             If GetAttribute(Elt, "fixedsize", False) = "true" Then
                 SR("H") = GetAttribute(Elt, "height", True) * _Zoom
             Else
-                ' -1 is a placeholder until the child report is laid out at 456.
+                ' -1 is a placeholder until the child report is laid out below.
                 SR("H") = -1
             End If
             SR("YH") = SR("Y") + SR("H")

@@ -255,7 +255,7 @@ Public Class PolyRtbPrint
             If Calcul Then
 
                 ip = GetPositionFromCharIndex(Text.Length).Y
-                If ip <= Height Then Return "0¥" + (ip + 0).ToString + "¥" + RTF + "¥"
+                If ip <= Height Then Return "0¥" + ip.ToString + "¥" + RTF + "¥"
                 Try
                     ip = GetFirstCharIndexFromLine(GetLineFromCharIndex(GetCharIndexFromPosition(New Point(Width, Height))) - 1)
 
@@ -292,9 +292,9 @@ Public Class PolyRtbPrint
             Dim Rc As St_Rect
 
             Rc.top = PixelToTwip(R.Top, Resolution)
-            Rc.bottom = PixelToTwip(R.Bottom + If(Resolution = 200, 0, 0), Resolution)
+            Rc.bottom = PixelToTwip(R.Bottom, Resolution)
             Rc.left = PixelToTwip(R.Left, Resolution)
-            Rc.right = PixelToTwip(R.Right + If(Resolution = 200, 0, 0), Resolution)
+            Rc.right = PixelToTwip(R.Right, Resolution)
 
             RcPage.top = Rc.top
             RcPage.bottom = Rc.bottom
@@ -326,8 +326,7 @@ Public Class PolyRtbPrint
             Marshal.StructureToPtr(Fr, lParam, False)
 
             'The EM_FORMATRANGE message is sent 
-            Dim res As Integer
-            res = SendMessage(Handle, EM_FORMATRANGE, ToPrinter, lParam)
+            SendMessage(Handle, EM_FORMATRANGE, ToPrinter, lParam)
 
             Marshal.FreeCoTaskMem(lParam)
 
@@ -340,7 +339,7 @@ Public Class PolyRtbPrint
 
         Catch ex As Exception
         End Try
-        Return "0¥" + 0.ToString + "¥" + RTF + "¥"
+        Return "0¥0¥" + RTF + "¥"
 
     End Function
 
@@ -391,9 +390,9 @@ Public Class PolyRtbPrint
             Dim Rc As St_Rect
 
             Rc.top = PixelToTwip(R.Top, Resolution)
-            Rc.bottom = PixelToTwip(R.Bottom + If(Resolution = 200, 0, 0), Resolution)
+            Rc.bottom = PixelToTwip(R.Bottom, Resolution)
             Rc.left = PixelToTwip(R.Left, Resolution)
-            Rc.right = PixelToTwip(R.Right + If(Resolution = 200, 0, 0), Resolution)
+            Rc.right = PixelToTwip(R.Right, Resolution)
 
             RcPage.top = Rc.top
             RcPage.bottom = Rc.bottom
@@ -426,8 +425,7 @@ Public Class PolyRtbPrint
             Marshal.StructureToPtr(Fr, lParam, False)
 
             'The EM_FORMATRANGE message is sent 
-            Dim res As Integer
-            res = SendMessage(Handle, EM_FORMATRANGE, ToPrinter, lParam)
+            SendMessage(Handle, EM_FORMATRANGE, ToPrinter, lParam)
 
             Marshal.FreeCoTaskMem(lParam)
             g.ReleaseHdc(hdc)
@@ -437,7 +435,7 @@ Public Class PolyRtbPrint
 
         Catch ex As Exception
         End Try
-        Return "0¥" + 0.ToString + "¥" + Value + "¥"
+        Return "0¥0¥" + Value + "¥"
     End Function
 
     Public Function PixelToTwip(ByVal Value As Int32, ByVal Resolution As Int32) As Int32

@@ -353,7 +353,6 @@ LEND:
     Private Sub LoadDataMainReport21()
         If PrMain Is Nothing Then Exit Sub
 
-        Dim DtHeure As DateTime = Now
         PrMain.LoadData(_Filter)
         LoadDataWithPR21(PrMain)
 
