@@ -184,9 +184,9 @@ Public Class Actions
         Try
             Dim DtL As DataTable = GetReportLinks()
             Dim DtP As DataTable = GetReportParams()
-            ' PARAMETERS holds three parts separated by ChrW(165): report file name, links,
+            ' PARAMETERS holds three parts separated by SepLine: report file name, links,
             ' parameters. Fewer than three parts throws, and the error is logged.
-            Dim Param() As String = Dr("PARAMETERS").ToString.Split(ChrW(165))
+            Dim Param() As String = Dr("PARAMETERS").ToString.Split(SepLine)
             ' The report name is relative to the "Répertoire Etats" folder. DirectReport passes
             ' its path as given.
             Dim Filename As String = _Pold.GetParameter("Répertoire Etats") + "\" + Param(0)
@@ -267,12 +267,12 @@ Public Class Actions
             Dr("BODY") = Rep(13)
             Dr("COPY_PDF") = Rep(14)
             DtP.Rows.Add(Dr)
-            Dim RepL() As String = Rep(15).Split(ChrW(13))
+            Dim RepL() As String = Rep(15).Split(ControlChars.Cr)
             For Each RL As String In RepL
                 Dr = DtL.NewRow
                 ' Splitting on CR leaves the LF of CRLF line ends, which is removed here. A value
                 ' cannot contain a comma, and a line with fewer than three fields throws.
-                RL = RL.Replace(ChrW(13), "").Replace(ChrW(10), "").Replace(ChrW(13) & ChrW(10), "")
+                RL = RL.Replace(vbCr, "").Replace(vbLf, "").Replace(vbCrLf, "")
                 Rep = RL.Split(","c)
                 Dr("PARAMETER") = Rep(0)
                 Dr("VALUE") = Rep(1)
@@ -309,10 +309,10 @@ Public Class Actions
             Dr("BODY") = Rep(13)
             Dr("COPY_PDF") = Rep(14)
             DtP.Rows.Add(Dr)
-            Dim RepL() As String = Rep(15).Split(ChrW(13))
+            Dim RepL() As String = Rep(15).Split(ControlChars.Cr)
             For Each RL As String In RepL
                 Dr = DtL.NewRow
-                RL = RL.Replace(ChrW(13), "").Replace(ChrW(10), "").Replace(ChrW(13) & ChrW(10), "")
+                RL = RL.Replace(vbCr, "").Replace(vbLf, "").Replace(vbCrLf, "")
                 Rep = RL.Split(","c)
                 Dr("PARAMETER") = Rep(0)
                 Dr("VALUE") = Rep(1)
@@ -332,11 +332,10 @@ Public Class Actions
             NoData = False
             If dr Is Nothing Then Exit Sub
             If IsNull(dr("PARAMETERS"), "") = "" Then Exit Sub
-            Dim dtm As DateTime = Now
             Dim DtPoly As DataTable = GetPolyReportParams()
             ' Param(0) holds the report parameters. Param(1), when present, is passed on as the
             ' print user parameters.
-            Dim Param() As String = dr("PARAMETERS").ToString.Split(ChrW(165))
+            Dim Param() As String = dr("PARAMETERS").ToString.Split(SepLine)
             LoadDatatableWithStringValue(DtPoly, Param(0), "¦", "¶")
             Dim drp As DataRow = DtPoly.Rows(0)
             ' drp(1) and drp(2) are read by position, so they depend on GetPolyReportParams

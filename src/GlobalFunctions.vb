@@ -580,7 +580,7 @@ Module GlobalFunctions
         Dim FontIn As Font = F
         While RealSize.Height > Sz.Height
             If F.Size - 0.8 < MinimumSizeFont Then Exit While
-            Dim Shrunk As New Font(F.FontFamily, CSng(F.Size - (0.2)), F.Style)
+            Dim Shrunk As New Font(F.FontFamily, CSng(F.Size - 0.2), F.Style)
             ' Only the fonts made here are disposed, the caller's own font is kept.
             If F IsNot FontIn Then F.Dispose()
             F = Shrunk
@@ -776,8 +776,8 @@ Module GlobalFunctions
         ' Copies the top-left Width by Height pixels without scaling.
         Dim NewBmp As New Bitmap(CInt(Width), CInt(Height), Bmp.PixelFormat)
         Dim g As Graphics = Graphics.FromImage(NewBmp)
-        Dim Size As New Rectangle(0, 0, Width, Height)
-        g.DrawImage(Bmp, Size, 0, 0, Width, Height, GraphicsUnit.Pixel)
+        Dim Rect As New Rectangle(0, 0, Width, Height)
+        g.DrawImage(Bmp, Rect, 0, 0, Width, Height, GraphicsUnit.Pixel)
         g.Dispose()
         Return NewBmp
     End Function
