@@ -138,7 +138,7 @@ Namespace System.Windows.Forms.DataVisualization.Charting
             End If
             If S.Count = 0 Then Exit Sub
 
-            ' Pie (and doughnut): the first series as slices, labelled with their values.
+            ' Pie (and doughnut): the first series as slices, labelled with their values or their X labels.
             Dim N As Integer = S.Max(Function(X) X.Points.Count)
             If IsKind(S(0).ChartType, "Pie", "Doughnut") Then
                 Dim Total As Double = S(0).Points.Sum(Function(P) Math.Abs(P.YValue))
