@@ -242,7 +242,7 @@ Partial Public Class PolyReportBuild
             Else
                 If Dr IsNot Nothing Then 'Si DR n'est pas null
                     If Dr.Table.Columns.Contains(S) Then 'Et contient Les colonnes S 
-                        If Dr.Table.Columns(S).DataType Is GetType([Boolean]) Then 'Colonnes se trouvant a la colonnes S Est du type Boolean
+                        If Dr.Table.Columns(S).DataType Is GetType(Boolean) Then 'Colonnes se trouvant a la colonnes S Est du type Boolean
                             ' Booleans become 1 or 0 so they work in SQL; null counts as 0.
                             If IsNull(Dr(S), False) Then 'Si il Renvoi True
                                 V = 1 'V est  = 1

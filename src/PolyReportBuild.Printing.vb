@@ -268,18 +268,14 @@ Partial Public Class PolyReportBuild
     End Function
 
     Private Function SectionIsRepeatOnEachPage(Elt As XmlElement, Pr As PolyReport) As Boolean
-        Dim RepeatsectionOnEachPage = False
         While Elt.Name <> "polyreport"
             If GetAttribute(Elt, "repeatoneachpage", False) = "true" Then
                 Return True
             End If
             Elt = Elt.ParentNode
         End While
-        If Not Pr.EltParentReport Is Nothing Then
-            Dim RepeatsectionOnEachPage2 As Boolean = SectionIsRepeatOnEachPage(Pr.EltParentReport, Pr.ParentReport)
-            If RepeatsectionOnEachPage2 Then RepeatsectionOnEachPage = RepeatsectionOnEachPage2
-        End If
-        Return RepeatsectionOnEachPage
+        If Not Pr.EltParentReport Is Nothing Then Return SectionIsRepeatOnEachPage(Pr.EltParentReport, Pr.ParentReport)
+        Return False
     End Function
 
     Private Sub ReplaceTotalPageCount()

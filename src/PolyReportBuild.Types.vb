@@ -470,9 +470,5 @@ Public Enum PageBreakType
     After
 End Enum
 
-Public Delegate Sub ObjectSelectionEventHandler(Elt As XmlElement)
-Public Delegate Sub DoSaveEventEventHandler()
-Public Delegate Sub OpenSubReportEventHandler(Id As String)
-
 Public Class PolyReportScreen
 End Class

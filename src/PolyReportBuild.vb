@@ -151,10 +151,10 @@ Partial Public Class PolyReportBuild
 
     Dim _StopRedraw As Boolean
 
-    Public Event ObjectSelection As ObjectSelectionEventHandler
-    Public Event DoSaveEvent As DoSaveEventEventHandler
+    Public Event ObjectSelection(Elt As XmlElement)
+    Public Event DoSaveEvent()
 
-    Public Event OpenSubReport As OpenSubReportEventHandler
+    Public Event OpenSubReport(Id As String)
 
     Sub New(Id As String, Filter As String, Pold As PolyData, _
                             Optional DrParam As DataRow = Nothing, _
